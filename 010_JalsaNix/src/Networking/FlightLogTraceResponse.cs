@@ -1,0 +1,6 @@
+namespace JalsaNix.Networking
+{
+    public class FlightLogTraceResponse
+    {
+    }
+}
