@@ -77,12 +77,12 @@ Partial Friend Class FlightSimulatorConnector
     Public Event FlightDataUpdated(sender As Object, e As EventArgs) Implements FlightSimulatorManager.Services.IConnector.FlightDataUpdated
     Public Event Disconnected(sender As Object, e As EventArgs) Implements FlightSimulatorManager.Services.IConnector.Disconnected
 
-    Public ReadOnly Property CurrentFlightData As Dictionary(Of String, FlightSimulatorManager.Services.IFlightRequestData) Implements FlightSimulatorManager.Services.IConnector.CurrentFlightData
+    Public ReadOnly Property CurrentFlightData As Dictionary(Of String, IFlightRequestData) Implements FlightSimulatorManager.Services.IConnector.CurrentFlightData
         Get
             Return prCurrentFlightData
         End Get
     End Property
-    Private prCurrentFlightData As New Dictionary(Of String, FlightSimulatorManager.Services.IFlightRequestData)
+    Private prCurrentFlightData As New Dictionary(Of String, IFlightRequestData)
 
     ''' <summary>
     ''' WM_USER (&amp;H400) + 2. The same id is handed to SimConnect in Connect and matched in
@@ -130,7 +130,7 @@ Partial Friend Class FlightSimulatorConnector
             ' The loop index doubles as the datum id, so ids follow the XML order starting at 0.
             For cont = 0 To Flightnodes.Count - 1
 
-                FlightDataElement = New Entities.FlightRequestData(Flightnodes(cont).Attributes.Item("VariableName").Value, Flightnodes(cont).Attributes.Item("Caption").Value, Flightnodes(cont).Attributes.Item("MeasureUnit").Value, [Enum].Parse(GetType(SIMCONNECT_DATATYPE), Flightnodes(cont).Attributes.Item("DataType").Value))
+                FlightDataElement = New Entities.FlightRequestData(Flightnodes(cont).Attributes("VariableName").Value, Flightnodes(cont).Attributes("Caption").Value, Flightnodes(cont).Attributes("MeasureUnit").Value, [Enum].Parse(GetType(SIMCONNECT_DATATYPE), Flightnodes(cont).Attributes("DataType").Value))
                 ' Add throws on a duplicate Caption, so a second call to InitDataRequest fails and
                 ' leaves Connected False.
                 CurrentFlightData.Add(FlightDataElement.Caption, FlightDataElement)

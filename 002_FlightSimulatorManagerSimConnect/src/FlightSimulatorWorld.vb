@@ -44,7 +44,7 @@ Public Class FlightSimulatorWorld
         lookupCountryService = New GoogleMapLookupContry
     End Sub
 
-    Public Sub InitTimers() Implements IManager.InitTimers
+    Public Sub InitTimers()
         timers = New Dictionary(Of String, Timer)
         timers.Add("READ_DATA", New Timer(1000))
         timers("READ_DATA").AutoReset = True
@@ -69,11 +69,11 @@ Public Class FlightSimulatorWorld
         AddHandler timers("LANDING").Elapsed, AddressOf landingTimer_Elapsed
     End Sub
 
-    Public Sub Connect()
+    Public Sub Connect() Implements IManager.Connect
         fsm.Connect()
     End Sub
 
-    Public Sub Disconnect()
+    Public Sub Disconnect() Implements IManager.Disconnect
         fsm.Disconnect()
     End Sub
 

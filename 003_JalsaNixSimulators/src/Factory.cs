@@ -14,7 +14,7 @@ namespace JalsaNix.Simulators
             {
 
                 case "SimConnect":
-                case "SimConnect61637": result = new FlightSimulatorManager.SimConnect61637.FlightSimulatorWorld();
+                case "SimConnect61637": result = new FlightSimulatorManager.SimConnect62615.FlightSimulatorWorld();
                     break;
 
                 case "SimConnect62615": result = new FlightSimulatorManager.SimConnect62615.FlightSimulatorWorld();
@@ -26,7 +26,7 @@ namespace JalsaNix.Simulators
                 case "XPlane": result = new FlightSimulatorManager.XPlaneImplementation.FlightSimulatorWorld();
                     break;
 
-                default: result = new FlightSimulatorManager.SimConnect61637.FlightSimulatorWorld();
+                default: result = new FlightSimulatorManager.SimConnect62615.FlightSimulatorWorld();
                     break;
 
 

@@ -87,12 +87,11 @@ namespace Entities
                     //decimale se ci sono degli zero di troppo dopo il separatore
                     //il problema è nato con la x-plane, alt = 1000.00000, l'errore lo ha dato x-plane 
                     var valStr = _value.ToString();
-                    // A dot is swapped for a comma before parsing, so the result depends on the
-                    // current culture treating the comma as the decimal separator; "1000.00000"
-                    // becomes 1000 when it does.
+                    // A dot is read as the decimal separator whatever the current culture, so
+                    // "1000.00000" becomes 1000 and "1000.5" becomes 1000.5 on every system.
                     if (valStr.Contains("."))
                     {
-                        dbl = double.Parse(valStr.Replace(".", ","));
+                        dbl = double.Parse(valStr, System.Globalization.CultureInfo.InvariantCulture);
                         return dbl;
                     }
                 }
