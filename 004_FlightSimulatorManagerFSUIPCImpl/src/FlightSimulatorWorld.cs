@@ -350,10 +350,10 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         public double RpmEngine3 { get { return ((double)this.fsm.CurrentFlightData["RpmEngine3"].Value); } }
         public double RpmEngine4 { get { return ((double)this.fsm.CurrentFlightData["RpmEngine4"].Value); } }
         /// <summary>
-        /// Pounds to kilograms: 1000 lb gives about 453.6 kg.
+        /// Already in kilograms: FSUIPCConnector converts the pounds (1000 lb gives about 453.6 kg).
         /// </summary>
-        public double FuelTotalQuantityWeight { get { return ((double)this.fsm.CurrentFlightData["FuelTotalQuantityWeight"].Value) * 0.45359236001968384; } }
-        public double TotalWeight { get { return ((double)this.fsm.CurrentFlightData["TotalWeight"].Value) * 0.45359236001968384; } }
+        public double FuelTotalQuantityWeight { get { return ((double)this.fsm.CurrentFlightData["FuelTotalQuantityWeight"].Value); } }
+        public double TotalWeight { get { return ((double)this.fsm.CurrentFlightData["TotalWeight"].Value); } }
         public double EngineFuelFlow1 { get { return ((double)this.fsm.CurrentFlightData["EngineFuelFlow1"].Value); } }
         public double EngineFuelFlow2 { get { return ((double)this.fsm.CurrentFlightData["EngineFuelFlow2"].Value); } }
         public double EngineFuelFlow3 { get { return ((double)this.fsm.CurrentFlightData["EngineFuelFlow3"].Value); } }
