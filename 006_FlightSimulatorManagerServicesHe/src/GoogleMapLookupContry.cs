@@ -30,6 +30,8 @@ namespace FlightSimulatorManager.Services.Helpers
 				WebResponse response = req.GetResponse();
 
 				string kmlCode = ServiceHelper.GetStringResponse(response);
+				// Closing hands the connection back; left open, the third lookup waits for a free one.
+				response.Close();
 
 				// carico le informazioni nell'oggetto ritornato
 				var geoInfo = parser.GetInformations(kmlCode);

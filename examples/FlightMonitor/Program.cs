@@ -6,7 +6,8 @@ using FlightSimulatorManager.Services;
 
 // Watches a flight through one simulator backend and prints every IManager event it raises.
 // Usage: FlightMonitor.exe ENGINE SCENARIO   (ENGINE: SimConnect62615, FSUIPC or XPlane)
-// The simulator is the stand-in playing SCENARIO; the monitor stops at its end.
+// The simulator is the stand-in playing SCENARIO; the monitor stops at its end. Countries come from the
+// reverse geocoder, reached as the HTTP proxy (see run.sh).
 class Program
 {
     static int dataEvents;
@@ -42,7 +43,7 @@ class Program
         world.StallWarningChanged += (s, e) => Print("StallWarningChanged", e, e.OldStallStatus + " -> " + e.NewStallStatus);
         world.MovementChanged += (s, e) => Print("MovementChanged", e, "in movement: " + e.InMovement);
         world.CountryChanged += (s, e) => Print("CountryChanged", e, e.OldCountryName + " -> " + e.NewCountryName);
-        world.NewAircraftPositionAvailable += (s, e) => Print("NewAircraftPositionAvailable", e);
+        world.NewAircraftPositionAvailable += (s, e) => Print("NewAircraftPositionAvailable", e, world.Country + ", " + world.Province + ", " + world.City);
         world.AircraftChanged += (s, e) => Console.WriteLine("AircraftChanged: " + world.AircraftName);
         world.Disconnected += (s, e) => { if (!done) Console.WriteLine("Disconnected"); done = true; };
         world.NewDataAvailable += (s, e) =>
