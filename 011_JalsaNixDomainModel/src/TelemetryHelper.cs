@@ -94,6 +94,15 @@ namespace JalsaNix.DomainModel
             }
         }
 
+        public static void TrackException(Exception ex)
+        {
+            if (telemetryActivated)
+            {
+                client.TrackException(ex);
+                Flush();
+            }
+        }
+
         public static void TrackException(Exception ex, IDictionary<string, string> properties)
         {
             if (telemetryActivated)

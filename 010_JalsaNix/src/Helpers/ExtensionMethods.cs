@@ -24,5 +24,21 @@ namespace JalsaNix.Helpers
         {
             return System.IO.Path.GetFileNameWithoutExtension(file.Name);
         }
+
+        /// <summary>
+        /// Reads a number written with '.' as the decimal separator, whatever the current culture.
+        /// </summary>
+        public static double FromInternationalStringToDouble(this string value)
+        {
+            return double.Parse(value, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture);
+        }
+
+        /// <summary>
+        /// Writes a number with '.' as the decimal separator, whatever the current culture.
+        /// </summary>
+        public static string FromDoubleToInternationalString(this double value)
+        {
+            return value.ToString(System.Globalization.CultureInfo.InvariantCulture);
+        }
     }
 }

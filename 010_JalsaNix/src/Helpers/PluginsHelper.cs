@@ -8,11 +8,7 @@ namespace JalsaNix.Helpers
     using Localization;
     using JalsaNix.DomainModel;
     using JalsaNix.Styles.Helpers;
-    using JalsaNix.Styles.Helpers.Messaging;
-    using JalsaNix.Styles.Services;
-    using JalsaNix.Styles.Services.Interfaces;
     using JalsaNix.ViewModels.Messages;
-    using Views;
     using ZalsaZa.PluginInterface;
 
     /// <summary>
