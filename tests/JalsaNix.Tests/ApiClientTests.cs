@@ -3,6 +3,7 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Threading.Tasks;
 using FlightSimApi;
 using JalsaNix.DomainModel;
 using JalsaNix.Networking;
@@ -60,42 +61,42 @@ namespace JalsaNix.Tests
         }
 
         [Fact]
-        public void LicenceCallsAreRefused()
+        public async Task LicenceCallsAreRefused()
         {
-            Assert.Equal(string.Empty, client.GetActivationCodeAsync("pilot@logger.example", "ABCDE-12345").Result);
-            Assert.Equal(string.Empty, client.GetLicenseInformationAsync("1|pilot@logger.example|x|y").Result);
-            Assert.False(client.ActivateLicenseAdvancedAsync(new ActivationLicenseRequest { EMail = "pilot@logger.example" }).Result.Result);
-            var ping = client.PingFromCustomerAsync(new PingFromCustomerRequest { EMail = "pilot@logger.example" }).Result;
+            Assert.Equal(string.Empty, await client.GetActivationCodeAsync("pilot@logger.example", "ABCDE-12345"));
+            Assert.Equal(string.Empty, await client.GetLicenseInformationAsync("1|pilot@logger.example|x|y"));
+            Assert.False((await client.ActivateLicenseAdvancedAsync(new ActivationLicenseRequest { EMail = "pilot@logger.example" })).Result);
+            var ping = await client.PingFromCustomerAsync(new PingFromCustomerRequest { EMail = "pilot@logger.example" });
             Assert.Equal(AdditionalInfos.CustomerNotFound, ping.AdditionalInfo);
             Assert.False(ping.Success);
         }
 
         [Fact]
-        public void FlightPlansAndIdentificationsComeFromTheFiles()
+        public async Task FlightPlansAndIdentificationsComeFromTheFiles()
         {
-            var plan = client.GetFlightPlanAsync(7).Result;
+            var plan = await client.GetFlightPlanAsync(7);
             Assert.Equal(new[] { "Alpine Cup", "judges@contest.example" }, new[] { plan.Name, plan.OfficialJudgesMail });
-            Assert.Null(client.GetFlightPlanAsync(8).Result);
+            Assert.Null(await client.GetFlightPlanAsync(8));
 
-            var idens = client.GetFlightIdensForCustomerAsync("pilot@logger.example").Result;
+            var idens = await client.GetFlightIdensForCustomerAsync("pilot@logger.example");
             Assert.Equal("JNX101", idens.Single().Name);
             Assert.Equal(30, idens.Single().SecondsPingTrace);
             Assert.Null(idens.Single().StartAvailabilityDate);
-            Assert.Empty(client.GetFlightIdensForCustomerAsync("nobody@logger.example").Result);
+            Assert.Empty(await client.GetFlightIdensForCustomerAsync("nobody@logger.example"));
         }
 
         [Fact]
-        public void UploadsAreStoredAndTracesWritten()
+        public async Task UploadsAreStoredAndTracesWritten()
         {
             var bytes = Enumerable.Range(0, 5000).Select(i => (byte)i).ToArray();
-            var response = client.ScalableSaveFlightLogAsync(new SaveFlightLogRequest { Filename = "LogArchive_1.zip", BinaryData = bytes, FlightNumber = "JNX101" }).Result;
+            var response = await client.ScalableSaveFlightLogAsync(new SaveFlightLogRequest { Filename = "LogArchive_1.zip", BinaryData = bytes, FlightNumber = "JNX101" });
             Assert.True(response.Result);
             Assert.Equal(bytes, File.ReadAllBytes(Path.Combine(folder, "uploads", response.NewID + "-LogArchive_1.zip")));
 
             using (new SimulatorScenario("AircraftName;Latitude;Longitude;Altitude", new[] { "Cessna 172;45.5;9.25;3000" }))
             {
                 var trace = new FlightLogTraceRequest(new FlightSimulatorManager.FSUIPC_Implementation.FlightSimulatorWorld(), 42);
-                Assert.NotNull(client.TraceFlightLogAdvancedAsync(trace).Result);
+                Assert.NotNull(await client.TraceFlightLogAdvancedAsync(trace));
             }
             var written = File.ReadAllText(Path.Combine(folder, "traces.jsonl"));
             Assert.Contains("\"IDCustomer\":42", written);
@@ -103,13 +104,13 @@ namespace JalsaNix.Tests
         }
 
         [Fact]
-        public void ServerDownGivesNull()
+        public async Task ServerDownGivesNull()
         {
             var down = ClientAt(FreePort());
-            Assert.Null(down.GetActivationCodeAsync("pilot@logger.example", "ABCDE").Result);
-            Assert.Null(down.GetFlightPlanAsync(7).Result);
-            Assert.Null(down.PingFromCustomerAsync(new PingFromCustomerRequest()).Result);
-            Assert.Null(down.ScalableSaveFlightLogAsync(new SaveFlightLogRequest()).Result);
+            Assert.Null(await down.GetActivationCodeAsync("pilot@logger.example", "ABCDE"));
+            Assert.Null(await down.GetFlightPlanAsync(7));
+            Assert.Null(await down.PingFromCustomerAsync(new PingFromCustomerRequest()));
+            Assert.Null(await down.ScalableSaveFlightLogAsync(new SaveFlightLogRequest()));
         }
     }
 }
