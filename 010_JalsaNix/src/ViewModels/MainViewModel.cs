@@ -768,9 +768,10 @@ namespace JalsaNix.ViewModels
         /// </summary>
         private async void loadFlightIdens()
         {
+            string status = StatusText;
             StatusText = SmartTranslator.Get("FillingFlightIdens");
             List<FlightIdenDto> idens = await ApiClient.GetFlightIdensForCustomerAsync(Configuration.LicenseMail);
-            StatusText = string.Empty;
+            StatusText = status;
             if (idens == null)
             {
                 ShowMessageBox(SmartTranslator.Get("DownloadFailedFlightIdens"), SmartTranslator.Get("Error"), MessageBoxButton.OK, MessageBoxImage.Exclamation);
