@@ -29,6 +29,14 @@ namespace JalsaNix.Helpers
         /// The customer's state as the last ping answered it.
         /// </summary>
         public static AdditionalInfos AdditionalInfo { get; private set; } = AdditionalInfos.CustomerNotFound;
+
+        /// <summary>
+        /// The version the customer ping reports.
+        /// </summary>
+        public static string SoftwareVersion
+        {
+            get { return Assembly.GetExecutingAssembly().GetName().Version.ToString(); }
+        }
         #endregion
 
         #region Public Methods
@@ -93,7 +101,7 @@ namespace JalsaNix.Helpers
                 PingFromCustomerResponse ping = await ApplicationViewModelBase.ApiClient.PingFromCustomerAsync(new PingFromCustomerRequest
                 {
                     EMail = mail,
-                    SoftwareVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString()
+                    SoftwareVersion = LicenseManager.SoftwareVersion
                 });
                 if (ping == null)
                 {

@@ -7,7 +7,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Net.Mail;
-using System.Reflection;
 using System.Threading.Tasks;
 using System.Timers;
 using System.Windows;
@@ -301,7 +300,7 @@ namespace JalsaNix.ViewModels
             PingFromCustomerResponse response = await ApiClient.PingFromCustomerAsync(new PingFromCustomerRequest
             {
                 EMail = Configuration.LicenseMail,
-                SoftwareVersion = Assembly.GetExecutingAssembly().GetName().Version.ToString()
+                SoftwareVersion = LicenseManager.SoftwareVersion
             });
 
             if (response == null)
@@ -513,7 +512,10 @@ namespace JalsaNix.ViewModels
                 {
                     files.Add(Configuration.KmlFilename);
                 }
-                files.AddRange(PhotosRepository.PhotosCount > 0 ? PhotosRepository.Photos : new List<string>());
+                if (PhotosRepository.PhotosCount > 0)
+                {
+                    files.AddRange(PhotosRepository.Photos);
+                }
                 PluginEvent.RaiseFlightLogFileGenerating(this, files);
 
                 using (ZipFile zip = new ZipFile())
