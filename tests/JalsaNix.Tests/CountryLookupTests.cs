@@ -127,7 +127,7 @@ namespace JalsaNix.Tests
         public void ResolvesTheMappingsOfTheConfigFile()
         {
             Assert.IsType<GoogleMapLookupContry>(ServiceLocator.GetService<ILookupCountry>());
-            Assert.Throws<Unity.ResolutionFailedException>(() => ServiceLocator.GetService<IConnector>());
+            Assert.Throws<Microsoft.Practices.Unity.ResolutionFailedException>(() => ServiceLocator.GetService<IConnector>());
         }
     }
 }
