@@ -22,6 +22,10 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// separate batch from the standard values.
         /// </summary>
         string groupNamePayload = "ReadDataPayload";
+        /// <summary>
+        /// The text shown in the simulator and its display time are written as a group of their own.
+        /// </summary>
+        string groupNameMessage = "SendMessage";
 
         private Offset<string> aircraftNameOffset;
         private Offset<Int64> latitudeOffset;
@@ -78,6 +82,8 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         private Offset<byte> engineTypeOffset;
         private Offset<byte>  timeOfDayOffset;
         private List<Offset<Double>> payloads;
+        private Offset<byte[]> messageOffset;
+        private Offset<short> messageDurationOffset;
 
         public event EventHandler FlightDataUpdated;
         public event EventHandler Disconnected;
@@ -178,6 +184,8 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 ambientInCloudOffset = new Offset<int>(groupNameStandard, 0x2DF8);
                 engineTypeOffset = new Offset<byte>(groupNameStandard, 0x0609);
                 timeOfDayOffset = new Offset<Byte>(groupNameStandard, 0x115E);
+                messageOffset = new Offset<byte[]>(groupNameMessage, 0x3380, 128);
+                messageDurationOffset = new Offset<short>(groupNameMessage, 0x32FA);
 
 
                 // There are 61 payload stations, each 0x30 bytes apart starting at 0x1400. For
@@ -355,6 +363,12 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         public void SendMessage(string Message, float Duration)
         {
             byte[] messageBytes = System.Text.Encoding.ASCII.GetBytes(Message);
+            // The text takes up to 128 bytes, zero-ended; the display time is in seconds.
+            Array.Resize(ref messageBytes, 128);
+            messageBytes[127] = 0;
+            messageOffset.Value = messageBytes;
+            messageDurationOffset.Value = (short)Duration;
+            FSUIPCConnection.Process(groupNameMessage);
         }
         #endregion
 

@@ -7,9 +7,9 @@ namespace obdaRio.GeoCalculator {
             // Latitude moves by the sine of Angle, so Angle 90 with Distance 60 arc minutes adds
             // one degree.
             result.Latitude = Converter.ConvertDoubleToSexagesimal(Converter.ConvertSexagesimalToDouble(Point.Latitude) + (Converter.MinutesToDouble(Distance * System.Math.Sin(Converter.DegreeToRadian(Angle)))));
-            // Longitude moves by the cosine of Angle, also scaled by the cosine of the start
-            // latitude.
-            result.Longitude = Converter.ConvertDoubleToSexagesimal(Converter.ConvertSexagesimalToDouble(Point.Longitude) + (Converter.MinutesToDouble(Distance * System.Math.Cos(Converter.DegreeToRadian(Angle)) * System.Math.Cos(Converter.DegreeToRadian(Converter.ConvertSexagesimalToDouble(Point.Latitude))))));
+            // Longitude moves by the cosine of Angle, divided by the cosine of the start latitude
+            // (a degree of longitude is that much shorter than a degree of latitude).
+            result.Longitude = Converter.ConvertDoubleToSexagesimal(Converter.ConvertSexagesimalToDouble(Point.Longitude) + (Converter.MinutesToDouble(Distance * System.Math.Cos(Converter.DegreeToRadian(Angle)) / System.Math.Cos(Converter.DegreeToRadian(Converter.ConvertSexagesimalToDouble(Point.Latitude))))));
             return result;
         }
     }

@@ -32,10 +32,11 @@ namespace JalsaNix
             starting.UpdateText("...starting...");
 
             // Any command-line argument switches to the plugin-info export path. That path shows
-            // no main window and never closes the starting window.
+            // no main window and ends the program once the export has run.
             if (e.Args.Length > 0)
             {
                 manageInputArgs(e.Args);
+                Shutdown();
             }
             else
             {

@@ -6,7 +6,7 @@ namespace JalsaNix.Styles
     public partial class GenericDialogWindow : Window
     {
         /// <summary>
-        /// Stays None unless Yes or No is clicked or a value is assigned elsewhere.
+        /// Stays None unless Yes, No or OK is clicked or a value is assigned elsewhere.
         /// </summary>
         public MessageBoxResult Result { get; private set; }
 
@@ -52,20 +52,19 @@ namespace JalsaNix.Styles
             Close();
         }
 
-        /// <summary>
-        /// Records OK but does not close the window.
-        /// </summary>
         private void OkButton_Click(object sender, RoutedEventArgs e)
         {
             Result = MessageBoxResult.OK;
+            Close();
         }
 
         private void Window_KeyUp(object sender, KeyEventArgs e)
         {
-            // Escape, Space and Return set the result to None. The window stays open.
+            // Escape, Space and Return close the window with the result None.
             if (e.Key == Key.Escape || e.Key == Key.Space || e.Key == Key.Return)
             {
                 Result = MessageBoxResult.None;
+                Close();
             }
         } 
         #endregion

@@ -2,11 +2,13 @@
 // the FSUIPC backend calls. A running simulator is the scenario file named by FLIGHTSIM_SCENARIO (see
 // stubs/Scenario), whose values are in the simulator's own units (feet, knots, degrees, pounds, ...);
 // Process encodes them at the offsets the backend reads, in the raw units its Helper decodes, and
-// applies the offsets the backend wrote (position, heading, airspeed) to the simulated aircraft.
+// applies the offsets the backend wrote (position, heading, airspeed) to the simulated aircraft; a text
+// written at 0x3380 is shown by printing it to stderr.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
+using System.Text;
 
 namespace FSUIPC
 {
@@ -89,7 +91,7 @@ namespace FSUIPC
         private static bool served;
 
         /// <summary>
-        /// Raw value of each offset, from the scenario's values (payload stations weigh nothing).
+        /// Raw value of each offset, from the scenario's values.
         /// </summary>
         private static readonly Dictionary<int, Func<Scenario, object>> encoders = new Dictionary<int, Func<Scenario, object>>
         {
@@ -225,6 +227,10 @@ namespace FSUIPC
                     {
                         writer(scenario, Convert.ToDouble(offset.Raw, CultureInfo.InvariantCulture));
                     }
+                    else if (offset.Address == 0x3380)
+                    {
+                        Console.Error.WriteLine("[FSUIPC message] " + Encoding.ASCII.GetString((byte[])offset.Raw).Split('\0')[0]);
+                    }
                     offset.Written = false;
                 }
 
@@ -238,8 +244,12 @@ namespace FSUIPC
 
                 foreach (var offset in offsets)
                 {
+                    // An offset the scenario has no value for (payload stations, the message) keeps its own.
                     Func<Scenario, object> encoder;
-                    offset.Raw = encoders.TryGetValue(offset.Address, out encoder) ? encoder(scenario) : 0;
+                    if (encoders.TryGetValue(offset.Address, out encoder))
+                    {
+                        offset.Raw = encoder(scenario);
+                    }
                     offset.Written = false;
                 }
             }

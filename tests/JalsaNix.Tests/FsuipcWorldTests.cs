@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Threading;
 using FlightSimulatorManager.FSUIPC_Implementation;
@@ -91,6 +92,28 @@ namespace JalsaNix.Tests
                 Assert.Equal(new[] { 46.25, 7.5, 270, 3000, 120 },
                     new[] { world.Latitude, world.Longitude, world.Heading, world.Altitude, world.AirspeedTrue }.Select(v => Math.Round(v, 3)));
             }
+        }
+
+        [Fact]
+        public void SendMessageShowsTheTextInTheSimulator()
+        {
+            var error = Console.Error;
+            var shown = new StringWriter();
+            using (new SimulatorScenario(Header, new[] { Line(200, true) }))
+            {
+                var world = new FlightSimulatorWorld();
+                Console.SetError(shown);
+                try
+                {
+                    world.SendMessage("Hello", 5);
+                }
+                finally
+                {
+                    Console.SetError(error);
+                }
+            }
+
+            Assert.Equal("[FSUIPC message] Hello" + Environment.NewLine, shown.ToString());
         }
 
         [Fact]

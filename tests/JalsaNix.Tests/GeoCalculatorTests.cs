@@ -47,10 +47,10 @@ namespace JalsaNix.Tests
             Assert.Equal(61, Converter.ConvertSexagesimalToDouble(north.Latitude), 6);
             Assert.Equal(10, Converter.ConvertSexagesimalToDouble(north.Longitude), 6);
 
-            // Eastward the longitude moves by the distance scaled with cos(60°) = 0.5.
+            // Eastward the longitude moves by the distance divided by cos(60°) = 0.5.
             var east = Operations.GetPointFromPointDistanceAngle(start, 60, 0);
             Assert.Equal(60, Converter.ConvertSexagesimalToDouble(east.Latitude), 6);
-            Assert.Equal(10.5, Converter.ConvertSexagesimalToDouble(east.Longitude), 6);
+            Assert.Equal(12, Converter.ConvertSexagesimalToDouble(east.Longitude), 6);
         }
     }
 }
