@@ -131,9 +131,8 @@ Partial Friend Class FlightSimulatorConnector
             For cont = 0 To Flightnodes.Count - 1
 
                 FlightDataElement = New Entities.FlightRequestData(Flightnodes(cont).Attributes("VariableName").Value, Flightnodes(cont).Attributes("Caption").Value, Flightnodes(cont).Attributes("MeasureUnit").Value, [Enum].Parse(GetType(SIMCONNECT_DATATYPE), Flightnodes(cont).Attributes("DataType").Value))
-                ' Add throws on a duplicate Caption, so a second call to InitDataRequest fails and
-                ' leaves Connected False.
-                CurrentFlightData.Add(FlightDataElement.Caption, FlightDataElement)
+                ' Set by Caption, so a call after a reconnect registers the same entries again.
+                CurrentFlightData(FlightDataElement.Caption) = FlightDataElement
 
                 SimConnect.AddToDataDefinition(StructDefinitions.DataFSX, FlightDataElement.VariableName, FlightDataElement.MeasureUnit, FlightDataElement.DataType, 0.0F, cont)
 

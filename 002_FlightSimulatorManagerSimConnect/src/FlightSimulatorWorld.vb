@@ -70,7 +70,9 @@ Public Class FlightSimulatorWorld
     End Sub
 
     Public Sub Connect() Implements IManager.Connect
+        ' A new connection needs its data request registered again.
         fsm.Connect()
+        fsm.InitDataRequest()
     End Sub
 
     Public Sub Disconnect() Implements IManager.Disconnect

@@ -279,8 +279,9 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
 
         /// <summary>
         /// Disconnected is raised in two cases: when the connector is not connected, and when any
-        /// exception escapes reading or converting. A parse failure in GetLocalTime is treated the
-        /// same as a lost link. FlightDataUpdated is never raised here.
+        /// exception escapes reading or converting, which also closes the connection so that
+        /// Connect can open it again. A parse failure in GetLocalTime is treated the same as a
+        /// lost link. FlightDataUpdated is never raised here.
         /// </summary>
         public void RequestData()
         {
@@ -303,10 +304,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             }
             catch (Exception)
             {
-                if (Disconnected != null)
-                {
-                    Disconnected(this, new EventArgs());
-                }
+                closeConnection();
             }
         }
 
@@ -380,6 +378,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         private void closeConnection()
         {
             FSUIPCConnection.Close();
+            Connected = false;
             if (Disconnected != null)
             {
                 Disconnected(this, new EventArgs());

@@ -16,4 +16,4 @@ mono stubs/Geocoder/bin/Debug/Geocoder.exe "$port" >/dev/null &
 geocoder=$!
 trap 'kill $geocoder' EXIT
 sleep 1
-http_proxy="http://127.0.0.1:$port" xvfb-run -a mono examples/FlightMonitor/bin/Debug/FlightMonitor.exe "$engine" "$scenario"
+http_proxy="http://127.0.0.1:$port" xvfb-run -a -s "-screen 0 1024x768x24 -noreset" mono examples/FlightMonitor/bin/Debug/FlightMonitor.exe "$engine" "$scenario"

@@ -3,7 +3,8 @@
 // stubs/Scenario), whose values are in the simulator's own units (feet, knots, degrees, pounds, ...);
 // Process encodes them at the offsets the backend reads, in the raw units its Helper decodes, and
 // applies the offsets the backend wrote (position, heading, airspeed) to the simulated aircraft; a text
-// written at 0x3380 is shown by printing it to stderr.
+// written at 0x3380 is shown by printing it to stderr. Once FLIGHTSIM_SCENARIO names no file, the
+// simulator has quit and Process fails until the connection is opened again.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -212,6 +213,10 @@ namespace FSUIPC
                 if (scenario == null)
                 {
                     throw new FSUIPCException("FSUIPC Error #9: FSUIPC_ERR_NOTOPEN. The connection to FSUIPC is not open.");
+                }
+                if (!Scenario.Running)
+                {
+                    throw new FSUIPCException("FSUIPC Error #12: FSUIPC_ERR_SENDMSG. The simulator is no longer running.");
                 }
                 List<IOffset> offsets;
                 if (!groups.TryGetValue(dataGroupName, out offsets))

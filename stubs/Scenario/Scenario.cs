@@ -22,16 +22,27 @@ internal sealed class Scenario
     }
 
     /// <summary>
+    /// Whether a simulator runs: FLIGHTSIM_SCENARIO names a file that exists.
+    /// </summary>
+    public static bool Running
+    {
+        get
+        {
+            var path = Environment.GetEnvironmentVariable("FLIGHTSIM_SCENARIO");
+            return !string.IsNullOrEmpty(path) && File.Exists(path);
+        }
+    }
+
+    /// <summary>
     /// The running simulator, or null when none runs (no file named, or the file is missing).
     /// </summary>
     public static Scenario Open()
     {
-        var path = Environment.GetEnvironmentVariable("FLIGHTSIM_SCENARIO");
-        if (string.IsNullOrEmpty(path) || !File.Exists(path))
+        if (!Running)
         {
             return null;
         }
-        return new Scenario(File.ReadAllLines(path).Where(l => l.Trim().Length > 0).ToList());
+        return new Scenario(File.ReadAllLines(Environment.GetEnvironmentVariable("FLIGHTSIM_SCENARIO")).Where(l => l.Trim().Length > 0).ToList());
     }
 
     /// <summary>

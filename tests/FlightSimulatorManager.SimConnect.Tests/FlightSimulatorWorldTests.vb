@@ -34,11 +34,7 @@ Public Class FlightSimulatorWorldTests
             world.TimerReadData = 40
             prepare(world, events)
             world.StartTimer()
-            Dim deadline = DateTime.Now.AddSeconds(20)
-            While Not ended AndAlso DateTime.Now < deadline
-                Application.DoEvents()
-                Thread.Sleep(5)
-            End While
+            Pump(Function() ended)
             world.StopTimer()
             Thread.Sleep(100)
         Finally
@@ -47,6 +43,17 @@ Public Class FlightSimulatorWorldTests
         End Try
         Return events
     End Function
+
+    ''' <summary>
+    ''' Pumps the world's window messages until done says so, 20 seconds at most.
+    ''' </summary>
+    Private Shared Sub Pump(done As Func(Of Boolean))
+        Dim deadline = DateTime.Now.AddSeconds(20)
+        While Not done() AndAlso DateTime.Now < deadline
+            Application.DoEvents()
+            Thread.Sleep(5)
+        End While
+    End Sub
 
     Private Shared Sub Record(events As List(Of String), name As String)
         SyncLock events
@@ -106,6 +113,33 @@ Public Class FlightSimulatorWorldTests
 
         Assert.Equal("Piper Cub", name)
         Assert.Equal({True, False, True, False, True}, lights)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectAfterTheSimulatorQuitReadsTheSimulatorAgain()
+        Dim scenario = Path.GetTempFileName()
+        Dim quit As Boolean = False
+        Dim position As Double() = Nothing
+        Try
+            File.WriteAllLines(scenario, {Header, Line(200, True)})
+            Environment.SetEnvironmentVariable("FLIGHTSIM_SCENARIO", scenario)
+            Dim world As New FlightSimulatorWorld()
+            AddHandler world.Disconnected, Sub(s, e) quit = True
+            AddHandler world.NewDataAvailable, Sub(s, e) If quit Then position = {e.Latitude, e.Longitude}
+            world.TimerReadData = 40
+            world.StartTimer()
+            Pump(Function() quit)
+
+            File.WriteAllLines(scenario, {Header, Line(3000, False).Replace("45.5;9.2", "46.25;7.5")})
+            world.Connect()
+            Pump(Function() position IsNot Nothing)
+            world.StopTimer()
+        Finally
+            Environment.SetEnvironmentVariable("FLIGHTSIM_SCENARIO", Nothing)
+            File.Delete(scenario)
+        End Try
+
+        Assert.Equal({46.25, 7.5}, position)
     End Sub
 
     <Fact>

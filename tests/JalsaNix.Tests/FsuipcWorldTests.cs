@@ -95,6 +95,31 @@ namespace JalsaNix.Tests
         }
 
         [Fact]
+        public void ConnectAfterTheSimulatorQuitReadsTheSimulatorAgain()
+        {
+            var quit = new ManualResetEventSlim();
+            var read = new ManualResetEventSlim();
+            FlightSimulatorWorld world;
+            using (new SimulatorScenario(Header, new[] { Line(200, true) }))
+            {
+                world = new FlightSimulatorWorld { TimerReadData = 20 };
+                world.Disconnected += (s, e) => quit.Set();
+                world.StartTimer();
+            }
+            Assert.True(quit.Wait(TimeSpan.FromSeconds(5)));
+
+            using (new SimulatorScenario(Header, new[] { Line(3000, false).Replace("45.5;9.2", "46.25;7.5") }))
+            {
+                world.NewDataAvailable += (s, e) => { if (Math.Round(e.Latitude, 6) == 46.25 && Math.Round(e.Longitude, 6) == 7.5) read.Set(); };
+                world.Connect();
+                read.Wait(TimeSpan.FromSeconds(5));
+                world.StopTimer();
+            }
+
+            Assert.True(read.IsSet);
+        }
+
+        [Fact]
         public void SendMessageShowsTheTextInTheSimulator()
         {
             var error = Console.Error;

@@ -107,6 +107,27 @@ namespace JalsaNix.Tests
             }
         }
 
+        [Fact]
+        public void ConnectAfterTheSimulatorQuitReadsTheSimulatorAgain()
+        {
+            FlightSimulatorWorld world;
+            using (new SimulatorScenario(Header, new[] { Line(0) }))
+            {
+                world = new FlightSimulatorWorld { TimerReadData = 20 };
+                PumpUntil(() => world.Latitude == 45.5);
+            }
+
+            using (new SimulatorScenario(Header, new[] { Line(0).Replace("45.5;9.2", "46.25;7.5") }))
+            {
+                world.Connect();
+                world.StartTimer();
+                PumpUntil(() => world.Latitude == 46.25);
+                world.StopTimer();
+            }
+
+            Assert.Equal(new[] { 46.25, 7.5 }, new[] { world.Latitude, world.Longitude });
+        }
+
         [Theory]
         [InlineData("en-US")]
         [InlineData("it-IT")]

@@ -61,8 +61,8 @@ namespace FlightSimulatorManager.XPlaneImplementation
             InitializeComponent();
 
             string windowName = "IManagerReceiver";
-            // The bridge window is looked up only once, here. If it is not open yet, the handle
-            // stays zero for this form's lifetime.
+            // The bridge window is looked up here and again on every Connect. While it is not
+            // open, the handle stays zero.
             var iReceiverResult = FindWindow(null, windowName);
             this.iManagerReceiver = new IntPtr(iReceiverResult);
         }
@@ -107,6 +107,8 @@ namespace FlightSimulatorManager.XPlaneImplementation
 
         public void Connect()
         {
+            // A simulator started again has a new bridge window.
+            this.iManagerReceiver = new IntPtr(FindWindow(null, "IManagerReceiver"));
             // The data is the form's caption, which the designer sets to "frmCommunicator".
             sendMessage("CONNECT", this.Text);
         }
