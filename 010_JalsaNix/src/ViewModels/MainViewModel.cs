@@ -336,9 +336,11 @@ namespace JalsaNix.ViewModels
 
             foreach (PluginMetadata plugin in PluginsHelper.PluginEngine.PluginsWithUI)
             {
+                // Set on the metadata too, so HasPlugins counts the plug-in under "Plugins".
+                plugin.ParentMenu = DynamicMenuOrganizer.IsValidParentMenu(plugin.ParentMenu) ? plugin.ParentMenu : "Plugins";
                 DynamicMenuItem menu = new DynamicMenuItem(plugin, string.Empty, executePluginCommandExecute)
                 {
-                    ParentMenu = DynamicMenuOrganizer.IsValidParentMenu(plugin.ParentMenu) ? plugin.ParentMenu : "Plugins"
+                    ParentMenu = plugin.ParentMenu
                 };
                 menu.CommandParameter = menu;
                 MenuOrganizer.Add(menu);
@@ -442,11 +444,6 @@ namespace JalsaNix.ViewModels
 
             try
             {
-                if (SelectedFlightIden == null)
-                {
-                    ShowMessageBox(SmartTranslator.Get("MissingFlightIden"), SmartTranslator.Get("Warning"), MessageBoxButton.OK, MessageBoxImage.Exclamation);
-                }
-
                 File.WriteAllText(Configuration.ClearLogFilename, "Time;AircraftName;Simulator;FlightRule;Latitude;Longitude;Altitude;AltitudeAboveGround;Heading;AirspeedIndicated;AirspeedTrue;GroundVelocity;VerticalSpeed;Banking;FlapsPercent;GearExtendedPercent;OnGround;FuelTotalQuantityWeight" + Environment.NewLine);
                 RowsLogged = 0;
                 PhotosRepository.ClearPhotos();
@@ -465,6 +462,11 @@ namespace JalsaNix.ViewModels
 
                 LoggerStarted = true;
                 StatusText = SmartTranslator.Get("StartRecordingFlight");
+                // Warned once the log runs, so a read tick during the dialog starts no second log.
+                if (SelectedFlightIden == null)
+                {
+                    ShowMessageBox(SmartTranslator.Get("MissingFlightIden"), SmartTranslator.Get("Warning"), MessageBoxButton.OK, MessageBoxImage.Exclamation);
+                }
                 PluginEvent.RaiseFlightLogRecordStarted(this);
                 if (Configuration.VoiceNotification)
                 {
@@ -574,7 +576,7 @@ namespace JalsaNix.ViewModels
                 Filename = zipName,
                 SimEngine = Configuration.SimulatorEngine,
                 BinaryData = File.ReadAllBytes(zipFilename),
-                TimerAircraftPosition = Configuration.TimerAircraftPosition
+                TimerAircraftPosition = Connector.TimerAircraftPosition / 1000
             };
 
             UploadingFile = true;
