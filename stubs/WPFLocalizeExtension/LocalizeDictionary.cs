@@ -30,7 +30,6 @@ namespace WPFLocalizeExtension.Engine
                 culture = value;
                 Thread.CurrentThread.CurrentUICulture = value;
                 CultureInfo.DefaultThreadCurrentUICulture = value;
-                PropertyChanged?.Invoke(this, new PropertyChangedEventArgs("Culture"));
                 PropertyChanged?.Invoke(this, new PropertyChangedEventArgs("Item[]"));
             }
         }
@@ -44,13 +43,14 @@ namespace WPFLocalizeExtension.Engine
             get
             {
                 var parts = key.Split(':');
+                var name = parts[0] + ":" + parts[1];
                 ResourceManager dictionary;
-                if (!dictionaries.TryGetValue(parts[0] + ":" + parts[1], out dictionary))
+                if (!dictionaries.TryGetValue(name, out dictionary))
                 {
                     var assembly = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == parts[0]) ?? Assembly.Load(parts[0]);
                     var resources = assembly.GetManifestResourceNames().FirstOrDefault(n => n.EndsWith("." + parts[1] + ".resources"));
                     dictionary = resources == null ? null : new ResourceManager(resources.Substring(0, resources.Length - ".resources".Length), assembly);
-                    dictionaries[parts[0] + ":" + parts[1]] = dictionary;
+                    dictionaries[name] = dictionary;
                 }
                 return dictionary?.GetString(parts[2], culture) ?? key;
             }

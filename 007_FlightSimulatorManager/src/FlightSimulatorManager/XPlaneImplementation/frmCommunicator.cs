@@ -9,6 +9,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
     {
         private const string WmCpyDta = "WmCpyDta.dll";
         private const int  WM_COPYDATA = 0x004A;
+        private const string windowName = "IManagerReceiver";
 
         public event EventHandler FlightDataReady;
 
@@ -60,7 +61,6 @@ namespace FlightSimulatorManager.XPlaneImplementation
         {
             InitializeComponent();
 
-            string windowName = "IManagerReceiver";
             // The bridge window is looked up here and again on every Connect. While it is not
             // open, the handle stays zero.
             var iReceiverResult = FindWindow(null, windowName);
@@ -108,7 +108,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         public void Connect()
         {
             // A simulator started again has a new bridge window.
-            this.iManagerReceiver = new IntPtr(FindWindow(null, "IManagerReceiver"));
+            this.iManagerReceiver = new IntPtr(FindWindow(null, windowName));
             // The data is the form's caption, which the designer sets to "frmCommunicator".
             sendMessage("CONNECT", this.Text);
         }
