@@ -155,6 +155,8 @@ Partial Friend Class FlightSimulatorConnector
             prConnected = False
             Exit Sub
 
+        Finally
+            If xmlStream IsNot Nothing Then xmlStream.Dispose()
         End Try
         ' Connected becomes True only after every variable and handler is registered. Any failure
         ' above, including a missing connection, leaves it False.

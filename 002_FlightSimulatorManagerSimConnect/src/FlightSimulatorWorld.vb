@@ -295,7 +295,12 @@ Public Class FlightSimulatorWorld
         End Get
         Set(value As Double)
             ' This length takes effect the next time a take-off window opens. It also restarts
-            ' a window that is already running.
+            ' a window that is already running. A one-shot timer that has elapsed starts again
+            ' when its Interval is set, so a closed window is started and stopped once first.
+            If Not timers("TAKEOFF").Enabled Then
+                timers("TAKEOFF").Start()
+                timers("TAKEOFF").Stop()
+            End If
             timers("TAKEOFF").Interval = value
         End Set
     End Property
@@ -305,6 +310,11 @@ Public Class FlightSimulatorWorld
             Return timers("LANDING").Interval
         End Get
         Set(value As Double)
+            ' As for TAKEOFF, a closed landing window is released before the new length is set.
+            If Not timers("LANDING").Enabled Then
+                timers("LANDING").Start()
+                timers("LANDING").Stop()
+            End If
             timers("LANDING").Interval = value
         End Set
     End Property

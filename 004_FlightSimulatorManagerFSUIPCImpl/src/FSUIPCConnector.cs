@@ -281,7 +281,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// Disconnected is raised in two cases: when the connector is not connected, and when any
         /// exception escapes reading or converting, which also closes the connection so that
         /// Connect can open it again. A parse failure in GetLocalTime is treated the same as a
-        /// lost link. FlightDataUpdated is never raised here.
+        /// lost link. FlightDataUpdated is raised after every successful read.
         /// </summary>
         public void RequestData()
         {
@@ -292,6 +292,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 if (Connected)
                 {
                     fillFlightData();
+                    FlightDataUpdated?.Invoke(this, new EventArgs());
                 }
                 else
                 {

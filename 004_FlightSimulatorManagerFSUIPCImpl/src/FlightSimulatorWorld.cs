@@ -337,11 +337,13 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         public String Province { get { return lookupCountryService.GetGeographicalInformation(this.Latitude, this.Longitude).Province; } }
         /// <summary>
         /// Setting these Interval values takes effect for later elapses; the READ_DATA and POSITION
-        /// intervals also apply after StartTimer.
+        /// intervals also apply after StartTimer. A one-shot TAKEOFF or LANDING timer that has
+        /// elapsed starts again when its Interval is set, so a closed window is started and
+        /// stopped once first.
         /// </summary>
         public double TimerAircraftPosition { get { return this.timers["POSITION"].Interval; } set { this.timers["POSITION"].Interval = value; } }
-        public double TimerTakeOff { get { return this.timers["TAKEOFF"].Interval; } set { this.timers["TAKEOFF"].Interval = value; } }
-        public double TimerLanding { get { return this.timers["LANDING"].Interval; } set { this.timers["LANDING"].Interval = value; } }
+        public double TimerTakeOff { get { return this.timers["TAKEOFF"].Interval; } set { if (!this.timers["TAKEOFF"].Enabled) { this.timers["TAKEOFF"].Start(); this.timers["TAKEOFF"].Stop(); } this.timers["TAKEOFF"].Interval = value; } }
+        public double TimerLanding { get { return this.timers["LANDING"].Interval; } set { if (!this.timers["LANDING"].Enabled) { this.timers["LANDING"].Start(); this.timers["LANDING"].Stop(); } this.timers["LANDING"].Interval = value; } }
         public double TimerReadData { get { return this.timers["READ_DATA"].Interval; } set { this.timers["READ_DATA"].Interval = value; } }
         public Boolean InMovement { get { return oldMovementState; } }
         public double Banking { get { return ((double)this.fsm.CurrentFlightData["PlaneBankDegrees"].Value); } }

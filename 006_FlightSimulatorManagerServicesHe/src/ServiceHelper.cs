@@ -24,6 +24,11 @@ namespace FlightSimulatorManager.Services.Helpers
 
 				while (bytesRead > 0)
 				{
+					// The buffer starts at 10 KB and doubles whenever the next read might not fit.
+					if (countReceived + bytesRead > receiveBytes.Length)
+					{
+						Array.Resize(ref receiveBytes, receiveBytes.Length * 2);
+					}
 					// Read returns 0 at end of stream, which ends the loop.
 					bytesRead = stream.Read(receiveBytes, countReceived, bytesRead);
 					countReceived = countReceived + bytesRead;

@@ -30,12 +30,14 @@ namespace obdaRio.GeoCalculator {
         public static Sexagesimal ConvertDoubleToSexagesimal(double value) {
             var sexagesimal = new Sexagesimal();
 
-            // Casts truncate toward zero, so negative input gives negative parts and Seconds drops
-            // its fraction; 10.5 gives 10° 30' 0''.
-            sexagesimal.Degrees = (int)value;
-            sexagesimal.Minutes = (int)((value - sexagesimal.Degrees) * 60d);
+            // Casts truncate toward zero, so negative input gives negative parts; 10.5 gives
+            // 10° 30' 0''. Degrees and Minutes are rounded before the cast, so a value stored a
+            // hair below a whole minute, such as 10.1, gives 10° 6' 0'' and not 10° 5' 59''.
+            // Seconds keep their fraction.
+            sexagesimal.Degrees = (int)Math.Round(value, 9);
+            sexagesimal.Minutes = (int)Math.Round((value - sexagesimal.Degrees) * 60d, 9);
             sexagesimal.Seconds =
-            (int)((value - sexagesimal.Degrees - MinutesToDouble(sexagesimal.Minutes)) * 3600d);
+            Math.Round((value - sexagesimal.Degrees - MinutesToDouble(sexagesimal.Minutes)) * 3600d, 6);
 
             return sexagesimal;
         }

@@ -72,14 +72,21 @@ Public Class FlightSimulatorWorldTests
                 world.TimerTakeOff = 60000
                 world.TimerLanding = 60000
                 AddHandler world.TakeOffStart, Sub(s, e) Record(recorded, "TakeOffStart")
-                AddHandler world.TakeOffFinish, Sub(s, e) Record(recorded, "TakeOffFinish")
+                ' A window length set after a window has elapsed opens no window of its own.
+                AddHandler world.TakeOffFinish, Sub(s, e)
+                                                    world.TimerTakeOff = 20
+                                                    Record(recorded, "TakeOffFinish")
+                                                End Sub
                 ' The next take-off and landing windows close at once, so they finish.
                 AddHandler world.TakeOffInterrupted, Sub(s, e)
                                                          world.TimerTakeOff = 20
                                                          Record(recorded, "TakeOffInterrupted")
                                                      End Sub
                 AddHandler world.LandingStart, Sub(s, e) Record(recorded, "LandingStart")
-                AddHandler world.LandingFinish, Sub(s, e) Record(recorded, "LandingFinish")
+                AddHandler world.LandingFinish, Sub(s, e)
+                                                    world.TimerLanding = 20
+                                                    Record(recorded, "LandingFinish")
+                                                End Sub
                 AddHandler world.LandingInterrupted, Sub(s, e)
                                                          world.TimerLanding = 20
                                                          Record(recorded, "LandingInterrupted")

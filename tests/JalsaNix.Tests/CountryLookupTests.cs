@@ -42,6 +42,9 @@ namespace JalsaNix.Tests
         {
             var text = new string('k', 3000) + "é";
             Assert.Equal(text, ServiceHelper.GetStringResponse(new ChunkedResponse(Encoding.UTF8.GetBytes(text), 700)));
+
+            var large = new string('k', 25 * 1024);
+            Assert.Equal(large, ServiceHelper.GetStringResponse(new ChunkedResponse(Encoding.UTF8.GetBytes(large), 2048)));
         }
 
         /// <summary>

@@ -34,7 +34,8 @@ namespace JalsaNix.Tests
                 var world = new FlightSimulatorWorld { TimerReadData = 40, TimerTakeOff = 60000, TimerLanding = 60000 };
                 Action<string> record = name => { lock (events) events.Add(name); };
                 world.TakeOffStart += (s, e) => record("TakeOffStart");
-                world.TakeOffFinish += (s, e) => record("TakeOffFinish");
+                // A window length set after a window has elapsed opens no window of its own.
+                world.TakeOffFinish += (s, e) => { world.TimerTakeOff = 20; record("TakeOffFinish"); };
                 // The next take-off and landing windows close at once, so they finish.
                 world.TakeOffInterrupted += (s, e) => { world.TimerTakeOff = 20; record("TakeOffInterrupted"); };
                 world.LandingStart += (s, e) => record("LandingStart");
@@ -117,6 +118,24 @@ namespace JalsaNix.Tests
             }
 
             Assert.True(read.IsSet);
+        }
+
+        [Fact]
+        public void EveryReadOfTheConnectorRaisesFlightDataUpdated()
+        {
+            using (new SimulatorScenario(Header, new[] { Line(200, true) }))
+            {
+                var connector = new FSUIPCConnector();
+                connector.Connect();
+                connector.InitDataRequest();
+                int updates = 0;
+                connector.FlightDataUpdated += (s, e) => updates++;
+                connector.RequestData();
+                connector.RequestData();
+
+                Assert.Equal(2, updates);
+                connector.Dispose();
+            }
         }
 
         [Fact]

@@ -12,6 +12,11 @@ namespace JalsaNix.Tests
             Assert.Equal(new[] { 45d, 30d, 45d }, new[] { sexagesimal.Degrees, sexagesimal.Minutes, sexagesimal.Seconds });
             Assert.Equal("45° 30' 45''", Converter.ConvertSexagesimalToString(sexagesimal));
             Assert.Equal(45.5125, Converter.ConvertSexagesimalToDouble(sexagesimal), 9);
+
+            var tenPointOne = Converter.ConvertDoubleToSexagesimal(10.1);
+            Assert.Equal(new[] { 10d, 6d, 0d }, new[] { tenPointOne.Degrees, tenPointOne.Minutes, tenPointOne.Seconds });
+            var fractionalSeconds = Converter.ConvertDoubleToSexagesimal(45.51255);
+            Assert.Equal(new[] { 45d, 30d, 45.18 }, new[] { fractionalSeconds.Degrees, fractionalSeconds.Minutes, fractionalSeconds.Seconds });
         }
 
         [Fact]

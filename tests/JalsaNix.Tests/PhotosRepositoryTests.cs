@@ -9,6 +9,8 @@ namespace JalsaNix.Tests
         [Fact]
         public void KeepsExistingPhotosUpToTheLimit()
         {
+            // Nothing in this process has touched the repository before.
+            Assert.Empty(PhotosRepository.Photos);
             var folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
             var limit = PhotosRepository.Limit;
             try

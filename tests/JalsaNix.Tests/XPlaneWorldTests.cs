@@ -48,7 +48,8 @@ namespace JalsaNix.Tests
                 var world = new FlightSimulatorWorld { TimerReadData = 40, TimerTakeOff = 20, TimerLanding = 20 };
                 Action<string> record = name => { lock (events) events.Add(name); };
                 world.TakeOffStart += (s, e) => record("TakeOffStart");
-                world.TakeOffFinish += (s, e) => record("TakeOffFinish");
+                // A window length set after a window has elapsed opens no window of its own.
+                world.TakeOffFinish += (s, e) => { world.TimerTakeOff = 20; record("TakeOffFinish"); };
                 world.LandingStart += (s, e) => record("LandingStart");
                 world.LandingFinish += (s, e) => record("LandingFinish");
                 world.StartTimer();

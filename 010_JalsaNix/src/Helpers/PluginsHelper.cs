@@ -97,32 +97,34 @@ namespace JalsaNix.Helpers
                 if(result == true)
                 {
                     FileInfo finfo = new FileInfo(openFileDialog.FileName);
-                    ZipFile zipFile = new ZipFile(openFileDialog.FileName);
-                    // Each archive is unpacked into a folder named after the zip file, so
-                    // reinstalling the same file overwrites it.
-                    string directory = PluginsHelper.BaseDirectory + @"\" + finfo.FileNameWithoutExtension();
-                    string rootPath = Path.GetFullPath(directory);
-                    // The trailing separator stops a sibling such as "PluginX" from passing the
-                    // prefix test meant for "Plugin".
-                    if (!rootPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
+                    using (ZipFile zipFile = new ZipFile(openFileDialog.FileName))
                     {
-                        rootPath += Path.DirectorySeparatorChar;
-                    }
-
-                    // Every entry is checked before anything is written, so one entry that
-                    // resolves outside the folder aborts the whole install.
-                    foreach (ZipEntry entry in zipFile.Entries)
-                    {
-                        string entryPath = Path.GetFullPath(Path.Combine(rootPath, entry.FileName));
-                        if (!entryPath.StartsWith(rootPath, StringComparison.OrdinalIgnoreCase))
+                        // Each archive is unpacked into a folder named after the zip file, so
+                        // reinstalling the same file overwrites it.
+                        string directory = PluginsHelper.BaseDirectory + @"\" + finfo.FileNameWithoutExtension();
+                        string rootPath = Path.GetFullPath(directory);
+                        // The trailing separator stops a sibling such as "PluginX" from passing the
+                        // prefix test meant for "Plugin".
+                        if (!rootPath.EndsWith(Path.DirectorySeparatorChar.ToString()))
                         {
-                            throw new InvalidDataException("Archive entry '" + entry.FileName + "' is outside the plugin directory.");
+                            rootPath += Path.DirectorySeparatorChar;
                         }
-                    }
 
-                    Directory.CreateDirectory(directory);
-                    // Existing files are replaced without prompting.
-                    zipFile.ExtractAll(directory, ExtractExistingFileAction.OverwriteSilently);
+                        // Every entry is checked before anything is written, so one entry that
+                        // resolves outside the folder aborts the whole install.
+                        foreach (ZipEntry entry in zipFile.Entries)
+                        {
+                            string entryPath = Path.GetFullPath(Path.Combine(rootPath, entry.FileName));
+                            if (!entryPath.StartsWith(rootPath, StringComparison.OrdinalIgnoreCase))
+                            {
+                                throw new InvalidDataException("Archive entry '" + entry.FileName + "' is outside the plugin directory.");
+                            }
+                        }
+
+                        Directory.CreateDirectory(directory);
+                        // Existing files are replaced without prompting.
+                        zipFile.ExtractAll(directory, ExtractExistingFileAction.OverwriteSilently);
+                    }
                 }
                 else
                 {

@@ -87,7 +87,7 @@ namespace JalsaNix.Networking
         {
             try
             {
-                return JsonConvert.DeserializeObject<List<FlightIdenDto>>(await client.GetStringAsync($@"GetFlightIdensForCustomer?email={email}"));
+                return JsonConvert.DeserializeObject<List<FlightIdenDto>>(await client.GetStringAsync($@"GetFlightIdensForCustomer?email={Uri.EscapeDataString(email)}"));
             }
             catch (Exception ex)
             {

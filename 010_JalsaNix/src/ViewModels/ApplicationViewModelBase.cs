@@ -93,11 +93,11 @@ namespace JalsaNix.ViewModels
 
         private void setOwner(Window wnd)
         {
-            // The second-to-last window is taken as the owner, on the assumption that the last one
-            // is the window that is currently active.
-            Window owner = Application.Current.Windows[Application.Current.Windows.Count - 2];
             try
             {
+                // The second-to-last window is taken as the owner, on the assumption that the last
+                // one is the window that is currently active.
+                Window owner = Application.Current.Windows[Application.Current.Windows.Count - 2];
                 wnd.Owner = owner;
             }
             catch (Exception ex)

@@ -200,9 +200,11 @@ namespace JalsaNix.ViewModels
                 FileInfo fi = new FileInfo(sourceFilename);
 
                 // The chosen file is copied into the standard folder under its own name,
-                // overwriting any file of that name, so the scan below picks it up.
+                // overwriting any file of that name, so the scan below picks it up. A file that
+                // already lies there is taken as it is.
                 string destinationFilename = configuration.StandardFolder + "\\" + fi.Name;
-                File.Copy(sourceFilename, destinationFilename, true);
+                if (!string.Equals(fi.FullName, Path.GetFullPath(destinationFilename), StringComparison.OrdinalIgnoreCase))
+                    File.Copy(sourceFilename, destinationFilename, true);
                 initializeAvailableContests();
 
                 // Selected after the rescan, so the new name is already in the list.

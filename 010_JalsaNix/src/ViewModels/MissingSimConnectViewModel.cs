@@ -93,6 +93,10 @@ namespace JalsaNix.ViewModels
                 ShowMessageBox(ex.ToString(), SmartTranslator.Get("Error"), MessageBoxButton.OK, MessageBoxImage.Error);
                 IsBusy = false;
             }
+            finally
+            {
+                client.Dispose();
+            }
 
         }
 

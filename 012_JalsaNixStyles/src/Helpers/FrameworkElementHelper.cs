@@ -30,12 +30,15 @@ namespace JalsaNix.Styles.Helpers
             obj.SetValue(CommandParameterProperty, value);
         }
         /// <summary>
-        /// Runs on every change of Command. Each change adds another handler, so changing it twice
-        /// runs the command twice per click. Throws if the target is not a FrameworkElement.
+        /// Runs on every change of Command. The handler is removed before it is added, so an
+        /// element holds it once however often Command changes. A target that is not a
+        /// FrameworkElement is left alone.
         /// </summary>
         private static void setup(DependencyObject d, DependencyPropertyChangedEventArgs e)
         {
             FrameworkElement frmElem = d as FrameworkElement;
+            if (frmElem == null) return;
+            frmElem.MouseLeftButtonDown -= new MouseButtonEventHandler(Fe_MouseLeftButtonDown);
             frmElem.MouseLeftButtonDown += new MouseButtonEventHandler(Fe_MouseLeftButtonDown);
         }
         private static void Fe_MouseLeftButtonDown(object sender, MouseButtonEventArgs e)

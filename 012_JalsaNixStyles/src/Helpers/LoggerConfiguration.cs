@@ -332,7 +332,7 @@ namespace JalsaNix.Styles.Helpers
         /// </summary>
         private static void watcher_Created(object sender, FileSystemEventArgs e)
         {
-            if (PhotosRepository.PhotosCount == PhotosRepository.Limit)
+            if (PhotosRepository.PhotosCount >= PhotosRepository.Limit)
             {
                 configuration.Watchers.ForEach(w => w.EnableRaisingEvents = false);
                 configuration.MaximumPhotosReached?.Invoke(configuration, new EventArgs());
@@ -469,10 +469,10 @@ namespace JalsaNix.Styles.Helpers
         private static void loadConfigurationFromConfig()
         {
             XmlSerializer xmlSer = new XmlSerializer(typeof(LoggerConfiguration));
-            FileStream fileStr = new FileStream(configuration.ClearConfigurationFilename, FileMode.Open);
-            configuration = (LoggerConfiguration)xmlSer.Deserialize(fileStr);
-            fileStr.Close();
-            fileStr.Dispose();
+            using (FileStream fileStr = new FileStream(configuration.ClearConfigurationFilename, FileMode.Open))
+            {
+                configuration = (LoggerConfiguration)xmlSer.Deserialize(fileStr);
+            }
         }
 
         /// <summary>
@@ -487,27 +487,29 @@ namespace JalsaNix.Styles.Helpers
                     return;
                 }
 
-                var zipData = new ZipFile(filename);
-
-                if (zipData.ContainsEntry(CONFIGURATION_FILENAME_CONFIG))
+                using (var zipData = new ZipFile(filename))
                 {
-                    try
+                    if (zipData.ContainsEntry(CONFIGURATION_FILENAME_CONFIG))
                     {
-                        // Per la versione rilasciata erano criptati
-                        zipData.Entries.ToList()[0].Extract(Path.GetTempPath(), ExtractExistingFileAction.OverwriteSilently);
-                    }
-                    catch (Exception)
-                    {
-                        zipData.Entries.ToList()[0].ExtractWithPassword(Path.GetTempPath(), ExtractExistingFileAction.OverwriteSilently, PASSWORD);
-                    }
+                        try
+                        {
+                            // Per la versione rilasciata erano criptati
+                            zipData[CONFIGURATION_FILENAME_CONFIG].Extract(Path.GetTempPath(), ExtractExistingFileAction.OverwriteSilently);
+                        }
+                        catch (Exception)
+                        {
+                            zipData[CONFIGURATION_FILENAME_CONFIG].ExtractWithPassword(Path.GetTempPath(), ExtractExistingFileAction.OverwriteSilently, PASSWORD);
+                        }
 
-                    XmlSerializer xmlSer = new XmlSerializer(typeof(LoggerConfiguration));
-                    FileStream fileStr = new FileStream(Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG, FileMode.Open);
-                    configuration = (LoggerConfiguration)xmlSer.Deserialize(fileStr);
-                    fileStr.Close();
-                    fileStr.Dispose();
+                        XmlSerializer xmlSer = new XmlSerializer(typeof(LoggerConfiguration));
+                        using (FileStream fileStr = new FileStream(Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG, FileMode.Open))
+                        {
+                            configuration = (LoggerConfiguration)xmlSer.Deserialize(fileStr);
+                        }
 
-                    File.Delete(configuration.Folder + "\\" + CONFIGURATION_FILENAME_CONFIG);
+                        // The extracted copy in the temp folder is removed; the saved configuration stays.
+                        File.Delete(Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG);
+                    }
                 }
             }
             catch (Exception ex)

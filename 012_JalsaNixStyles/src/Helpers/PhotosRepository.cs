@@ -15,6 +15,10 @@ namespace JalsaNix.Styles.Helpers
         {
             get
             {
+                if (photos == null)
+                {
+                    photos = new List<string>();
+                }
                 return photos;
             }
         }
@@ -50,9 +54,8 @@ namespace JalsaNix.Styles.Helpers
                 photos = new List<string>();
             }
 
-            // A full list drops new photos silently. The equality test assumes the count never
-            // passes Limit.
-            if (photos.Count == Limit)
+            // A full list drops new photos silently, also when Limit was lowered below the count.
+            if (photos.Count >= Limit)
             {
                 return;
             }

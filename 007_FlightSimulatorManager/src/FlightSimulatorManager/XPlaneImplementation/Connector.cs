@@ -95,8 +95,10 @@ namespace FlightSimulatorManager.XPlaneImplementation
 
         public void Dispose()
         {
-            // Dispose only clears the flag; the communicator form is not closed here.
+            // Clears the flag and releases the communicator form and its window.
             prConnected = false;
+            communicator.FlightDataReady -= new EventHandler(communicator_FlightDataReady);
+            communicator.Dispose();
         }
 
         /// <summary>
@@ -142,15 +144,18 @@ namespace FlightSimulatorManager.XPlaneImplementation
                     CurrentFlightData.Add(fd.Caption,fd);
 
                 }
+
+                // Connected becomes true only once every entry is loaded.
+                prConnected = true;
             }
             catch (Exception)
             {
                 prConnected = false;
             }
-
-            // This runs after the catch as well, so Connected becomes true even when loading
-            // failed.
-            prConnected = true;
+            finally
+            {
+                stream?.Dispose();
+            }
         }
 
         /// <summary>

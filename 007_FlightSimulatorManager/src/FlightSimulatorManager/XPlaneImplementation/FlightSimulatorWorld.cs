@@ -993,6 +993,12 @@ namespace FlightSimulatorManager.XPlaneImplementation
             }
             set
             {
+                // As in TimerTakeOff, a closed landing window is started and stopped once first.
+                if (!timers[Constants.LANDING_TIMER].Enabled)
+                {
+                    timers[Constants.LANDING_TIMER].Start();
+                    timers[Constants.LANDING_TIMER].Stop();
+                }
                 timers[Constants.LANDING_TIMER].Interval = value;
             }
         }
@@ -1017,6 +1023,13 @@ namespace FlightSimulatorManager.XPlaneImplementation
             }
             set
             {
+                // A one-shot timer that has elapsed starts again when its Interval is set, so a
+                // closed take-off window is started and stopped once first.
+                if (!timers[Constants.TAKEOFF_TIMER].Enabled)
+                {
+                    timers[Constants.TAKEOFF_TIMER].Start();
+                    timers[Constants.TAKEOFF_TIMER].Stop();
+                }
                 timers[Constants.TAKEOFF_TIMER].Interval = value;
             }
         }
