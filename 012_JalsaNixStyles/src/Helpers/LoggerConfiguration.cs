@@ -501,14 +501,15 @@ namespace JalsaNix.Styles.Helpers
                             zipData[CONFIGURATION_FILENAME_CONFIG].ExtractWithPassword(Path.GetTempPath(), ExtractExistingFileAction.OverwriteSilently, PASSWORD);
                         }
 
+                        // The same copy is read and then removed; the saved configuration stays.
+                        string extractedFilename = Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG;
                         XmlSerializer xmlSer = new XmlSerializer(typeof(LoggerConfiguration));
-                        using (FileStream fileStr = new FileStream(Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG, FileMode.Open))
+                        using (FileStream fileStr = new FileStream(extractedFilename, FileMode.Open))
                         {
                             configuration = (LoggerConfiguration)xmlSer.Deserialize(fileStr);
                         }
 
-                        // The extracted copy in the temp folder is removed; the saved configuration stays.
-                        File.Delete(Path.GetTempPath() + "\\" + CONFIGURATION_FILENAME_CONFIG);
+                        File.Delete(extractedFilename);
                     }
                 }
             }
