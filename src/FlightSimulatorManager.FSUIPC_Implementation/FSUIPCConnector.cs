@@ -458,7 +458,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             double payloadWeight = 0;
             for (int i = 0; i < totalPayloadOffset.Value; i++)
             {
-                payloadWeight += payloads[i].Value * 0.45359236001968384;
+                payloadWeight += payloads[i].Value * Constants.POUNDS_TO_KG;
             }
             return payloadWeight;
         }
@@ -551,29 +551,29 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         {
             // The raw value is in pounds, and the factor converts it to kilograms. For example,
             // 1000 gives about 453.6.
-            return fuelTotalQuantityWeightOffset.Value * 0.45359236001968384;
+            return fuelTotalQuantityWeightOffset.Value * Constants.POUNDS_TO_KG;
         }
 
         public static double GetTotalWeight(Offset<uint> totalWeightOffset, Offset<uint> fuelTotalQuantityWeightOffset, double totalWeightPayload)
         {
             // This raw weight is pounds × 256, which is why it is divided by 256 before the
             // kilogram conversion.
-            double weight = totalWeightOffset.Value / 256d * 0.45359236001968384;
-            double fuel = fuelTotalQuantityWeightOffset.Value * 0.45359236001968384;
+            double weight = totalWeightOffset.Value / 256d * Constants.POUNDS_TO_KG;
+            double fuel = fuelTotalQuantityWeightOffset.Value * Constants.POUNDS_TO_KG;
             return weight + fuel + totalWeightPayload;
         }
 
         public static double GetEngineFuelFlow(Offset<double> engineFuelFlowOffset)
         {
             // This multiplies by about one sixth. For example, 600 gives about 100.
-            return engineFuelFlowOffset.Value * 0.1666666567325592;
+            return engineFuelFlowOffset.Value * Constants.POUNDS_TO_GALLON;
         }
 
         public static double GetKohlsmannSettingHg(Offset<ushort> kohlsmannSettingHgOffset)
         {
             // The raw value is millibars × 16, and the factor converts millibars to inches of
             // mercury. For example, 16212 (1013.25 mb) gives about 29.92.
-            return kohlsmannSettingHgOffset.Value / 16d * 0.029530100524425507;
+            return kohlsmannSettingHgOffset.Value / 16d * Constants.MILLIBARS_TO_HG;
         }
 
         public static double GetSimulationRate(Offset<Int16> simulationRateOffset)

@@ -65,24 +65,24 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         {
             timers = new Dictionary<string, Timer>();
 
-            timers.Add("READ_DATA", new Timer(1000));
-            timers["READ_DATA"].AutoReset = true;
-            timers["READ_DATA"].Enabled = false;
-            timers["READ_DATA"].Elapsed += new ElapsedEventHandler(readDataTimer_Elapsed);
-            timers.Add("POSITION", new Timer(30000));
-            timers["POSITION"].AutoReset = true;
-            timers["POSITION"].Enabled = false;
-            timers["POSITION"].Elapsed += new ElapsedEventHandler(aircraftPositionTimer_Elapsed);
+            timers.Add(Constants.READ_DATA_TIMER, new Timer(1000));
+            timers[Constants.READ_DATA_TIMER].AutoReset = true;
+            timers[Constants.READ_DATA_TIMER].Enabled = false;
+            timers[Constants.READ_DATA_TIMER].Elapsed += new ElapsedEventHandler(readDataTimer_Elapsed);
+            timers.Add(Constants.POSITION_TIMER, new Timer(30000));
+            timers[Constants.POSITION_TIMER].AutoReset = true;
+            timers[Constants.POSITION_TIMER].Enabled = false;
+            timers[Constants.POSITION_TIMER].Elapsed += new ElapsedEventHandler(aircraftPositionTimer_Elapsed);
 
-            timers.Add("TAKEOFF", new Timer(30000));
-            timers["TAKEOFF"].AutoReset = false;
-            timers["TAKEOFF"].Enabled = false;
-            timers["TAKEOFF"].Elapsed += new ElapsedEventHandler(takeOffTimer_Elapsed);
+            timers.Add(Constants.TAKEOFF_TIMER, new Timer(30000));
+            timers[Constants.TAKEOFF_TIMER].AutoReset = false;
+            timers[Constants.TAKEOFF_TIMER].Enabled = false;
+            timers[Constants.TAKEOFF_TIMER].Elapsed += new ElapsedEventHandler(takeOffTimer_Elapsed);
 
-            timers.Add("LANDING", new Timer(30000));
-            timers["LANDING"].AutoReset = false;
-            timers["LANDING"].Enabled = false;
-            timers["LANDING"].Elapsed += new ElapsedEventHandler(landingTimer_Elapsed);
+            timers.Add(Constants.LANDING_TIMER, new Timer(30000));
+            timers[Constants.LANDING_TIMER].AutoReset = false;
+            timers[Constants.LANDING_TIMER].Enabled = false;
+            timers[Constants.LANDING_TIMER].Elapsed += new ElapsedEventHandler(landingTimer_Elapsed);
         }
 
         /// <summary>
@@ -112,7 +112,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 // while a landing phase is open, and the landing interrupt below handles that
                 // case.
                 oldStateSimOnGround = false;
-                timers["TAKEOFF"].Start();
+                timers[Constants.TAKEOFF_TIMER].Start();
                 takeOffBegin = true;
                 if (this.TakeOffStart != null) TakeOffStart(this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
             }
@@ -124,7 +124,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 // Touching down again within the take-off window counts as an aborted take-off,
                 // not a landing, because takeOffBegin is still set.
                 oldStateSimOnGround = true;
-                timers["TAKEOFF"].Stop();
+                timers[Constants.TAKEOFF_TIMER].Stop();
                 this.takeOffBegin = false;
                 if (this.TakeOffInterrupted != null) TakeOffInterrupted(this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
             }
@@ -136,7 +136,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 // Touchdown after the take-off window has closed starts the landing phase,
                 // finished by the LANDING timer.
                 oldStateSimOnGround = true;
-                timers["LANDING"].Start();
+                timers[Constants.LANDING_TIMER].Start();
                 this.landingBegin = true;
                 if (this.LandingStart != null) LandingStart(this, new LandingEventArgs(this.Latitude, this.Longitude));
             }
@@ -148,7 +148,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 // Getting airborne again while the landing phase is open is reported as a
                 // go-around.
                 oldStateSimOnGround = false;
-                timers["LANDING"].Stop();
+                timers[Constants.LANDING_TIMER].Stop();
                 this.landingBegin = false;
                 if (this.LandingInterrupted != null) LandingInterrupted(this, new LandingEventArgs(this.Latitude, this.Longitude));
             }
@@ -341,10 +341,10 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// elapsed starts again when its Interval is set, so a closed window is started and
         /// stopped once first.
         /// </summary>
-        public double TimerAircraftPosition { get { return this.timers["POSITION"].Interval; } set { this.timers["POSITION"].Interval = value; } }
-        public double TimerTakeOff { get { return this.timers["TAKEOFF"].Interval; } set { if (!this.timers["TAKEOFF"].Enabled) { this.timers["TAKEOFF"].Start(); this.timers["TAKEOFF"].Stop(); } this.timers["TAKEOFF"].Interval = value; } }
-        public double TimerLanding { get { return this.timers["LANDING"].Interval; } set { if (!this.timers["LANDING"].Enabled) { this.timers["LANDING"].Start(); this.timers["LANDING"].Stop(); } this.timers["LANDING"].Interval = value; } }
-        public double TimerReadData { get { return this.timers["READ_DATA"].Interval; } set { this.timers["READ_DATA"].Interval = value; } }
+        public double TimerAircraftPosition { get { return this.timers[Constants.POSITION_TIMER].Interval; } set { this.timers[Constants.POSITION_TIMER].Interval = value; } }
+        public double TimerTakeOff { get { return this.timers[Constants.TAKEOFF_TIMER].Interval; } set { if (!this.timers[Constants.TAKEOFF_TIMER].Enabled) { this.timers[Constants.TAKEOFF_TIMER].Start(); this.timers[Constants.TAKEOFF_TIMER].Stop(); } this.timers[Constants.TAKEOFF_TIMER].Interval = value; } }
+        public double TimerLanding { get { return this.timers[Constants.LANDING_TIMER].Interval; } set { if (!this.timers[Constants.LANDING_TIMER].Enabled) { this.timers[Constants.LANDING_TIMER].Start(); this.timers[Constants.LANDING_TIMER].Stop(); } this.timers[Constants.LANDING_TIMER].Interval = value; } }
+        public double TimerReadData { get { return this.timers[Constants.READ_DATA_TIMER].Interval; } set { this.timers[Constants.READ_DATA_TIMER].Interval = value; } }
         public Boolean InMovement { get { return oldMovementState; } }
         public double Banking { get { return ((double)this.fsm.CurrentFlightData["PlaneBankDegrees"].Value); } }
         public double RpmEngine1 { get { return ((double)this.fsm.CurrentFlightData["RpmEngine1"].Value); } }
@@ -364,16 +364,16 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// LightOnStates is a bit mask, one bit per light: 1 navigation, 2 beacon, and so on up to
         /// 512 cabin.
         /// </summary>
-        public Boolean LightNavigationOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 1) == 1); } }
-        public Boolean LightBeaconOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 2) == 2); } }
-        public Boolean LightLandingOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 4) == 4); } }
-        public Boolean LightTaxiOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 8) == 8); } }
-        public Boolean LightStrobeOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 16) == 16); } }
-        public Boolean LightPanelOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 32) == 32); } }
-        public Boolean LightRecognitionOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 64) == 64); } }
-        public Boolean LightWingOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 128) == 128); } }
-        public Boolean LightLogoOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 256) == 256); } }
-        public Boolean LightCabinOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & 512) == 512); } }
+        public Boolean LightNavigationOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_NAVIGATION_MASK) == Constants.LIGHT_NAVIGATION_MASK); } }
+        public Boolean LightBeaconOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_BEACON_MASK) == Constants.LIGHT_BEACON_MASK); } }
+        public Boolean LightLandingOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_LANDING_MASK) == Constants.LIGHT_LANDING_MASK); } }
+        public Boolean LightTaxiOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_TAXI_MASK) == Constants.LIGHT_TAXI_MASK); } }
+        public Boolean LightStrobeOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_STROBE_MASK) == Constants.LIGHT_STROBE_MASK); } }
+        public Boolean LightPanelOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_PANEL_MASK) == Constants.LIGHT_PANEL_MASK); } }
+        public Boolean LightRecognitionOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_RECOGNITION_MASK) == Constants.LIGHT_RECOGNITION_MASK); } }
+        public Boolean LightWingOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_WING_MASK) == Constants.LIGHT_WING_MASK); } }
+        public Boolean LightLogoOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_LOGO_MASK) == Constants.LIGHT_LOGO_MASK); } }
+        public Boolean LightCabinOn { get { return ((((int)this.fsm.CurrentFlightData["LightOnStates"].Value) & Constants.LIGHT_CABIN_MASK) == Constants.LIGHT_CABIN_MASK); } }
         public double KohlsmanSettingHg { get { return ((double)this.fsm.CurrentFlightData["KohlsmanSettingHg"].Value); } }
         public double SimulationRate { get { return ((double)this.fsm.CurrentFlightData["SimulationRate"].Value); } }
         public string Simulator { get { return this.fsm.CurrentFlightData["Simulator"].Value.ToString(); } }
@@ -411,13 +411,13 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// </summary>
         public void StartTimer()
         {
-            timers["READ_DATA"].Enabled = true;
-            timers["POSITION"].Enabled = true;
+            timers[Constants.READ_DATA_TIMER].Enabled = true;
+            timers[Constants.POSITION_TIMER].Enabled = true;
         }
         public void StopTimer()
         {
-            timers["READ_DATA"].Enabled = false;
-            timers["POSITION"].Enabled = false;
+            timers[Constants.READ_DATA_TIMER].Enabled = false;
+            timers[Constants.POSITION_TIMER].Enabled = false;
         }
         public void SetAircraftPosition(Double Latitude, Double Longitude, Double Heading)
         {

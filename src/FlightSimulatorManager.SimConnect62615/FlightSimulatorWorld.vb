@@ -46,27 +46,27 @@ Public Class FlightSimulatorWorld
 
     Public Sub InitTimers()
         timers = New Dictionary(Of String, Timer)
-        timers.Add("READ_DATA", New Timer(1000))
-        timers("READ_DATA").AutoReset = True
-        timers("READ_DATA").Enabled = False
-        AddHandler timers("READ_DATA").Elapsed, AddressOf readDataTimer_Elapsed
+        timers.Add(Constants.READ_DATA_TIMER, New Timer(1000))
+        timers(Constants.READ_DATA_TIMER).AutoReset = True
+        timers(Constants.READ_DATA_TIMER).Enabled = False
+        AddHandler timers(Constants.READ_DATA_TIMER).Elapsed, AddressOf readDataTimer_Elapsed
 
-        timers.Add("POSITION", New Timer(30000))
-        timers("POSITION").AutoReset = True
-        timers("POSITION").Enabled = False
-        AddHandler timers("POSITION").Elapsed, AddressOf aircraftPositionTimer_Elapsed
+        timers.Add(Constants.POSITION_TIMER, New Timer(30000))
+        timers(Constants.POSITION_TIMER).AutoReset = True
+        timers(Constants.POSITION_TIMER).Enabled = False
+        AddHandler timers(Constants.POSITION_TIMER).Elapsed, AddressOf aircraftPositionTimer_Elapsed
 
-        timers.Add("TAKEOFF", New Timer(30000))
+        timers.Add(Constants.TAKEOFF_TIMER, New Timer(30000))
         ' TAKEOFF and LANDING are one-shot timers. Start opens a window of Interval
         ' milliseconds. Stop closes it early and no Finish event is raised.
-        timers("TAKEOFF").AutoReset = False
-        timers("TAKEOFF").Enabled = False
-        AddHandler timers("TAKEOFF").Elapsed, AddressOf takeOffTimer_Elapsed
+        timers(Constants.TAKEOFF_TIMER).AutoReset = False
+        timers(Constants.TAKEOFF_TIMER).Enabled = False
+        AddHandler timers(Constants.TAKEOFF_TIMER).Elapsed, AddressOf takeOffTimer_Elapsed
 
-        timers.Add("LANDING", New Timer(30000))
-        timers("LANDING").AutoReset = False
-        timers("LANDING").Enabled = False
-        AddHandler timers("LANDING").Elapsed, AddressOf landingTimer_Elapsed
+        timers.Add(Constants.LANDING_TIMER, New Timer(30000))
+        timers(Constants.LANDING_TIMER).AutoReset = False
+        timers(Constants.LANDING_TIMER).Enabled = False
+        AddHandler timers(Constants.LANDING_TIMER).Elapsed, AddressOf landingTimer_Elapsed
     End Sub
 
     Public Sub Connect() Implements IManager.Connect
@@ -84,8 +84,8 @@ Public Class FlightSimulatorWorld
     ''' touchdown.
     ''' </summary>
     Public Sub StartTimer() Implements IManager.StartTimer
-        timers("READ_DATA").Enabled = True
-        timers("POSITION").Enabled = True
+        timers(Constants.READ_DATA_TIMER).Enabled = True
+        timers(Constants.POSITION_TIMER).Enabled = True
     End Sub
 
     ''' <summary>
@@ -93,8 +93,8 @@ Public Class FlightSimulatorWorld
     ''' raises its Finish event.
     ''' </summary>
     Public Sub StopTimer() Implements IManager.StopTimer
-        timers("READ_DATA").Enabled = False
-        timers("POSITION").Enabled = False
+        timers(Constants.READ_DATA_TIMER).Enabled = False
+        timers(Constants.POSITION_TIMER).Enabled = False
     End Sub
 
     Public Sub SetAircraftPosition(Latitude As Double, Longitude As Double, Heading As Double) Implements IManager.SetAircraftPosition
@@ -142,7 +142,7 @@ Public Class FlightSimulatorWorld
         ' runs after this one, so a go-around never also starts a take-off on the same tick.
         If Not IsAircraftOnGround And oldStateSimOnGround And Not landingBegin Then
             oldStateSimOnGround = False
-            timers("TAKEOFF").Start()
+            timers(Constants.TAKEOFF_TIMER).Start()
             takeOffBegin = True
 
             RaiseEvent TakeOffStart(Me, New TakeOffEventArgs(Latitude, Longitude, AircraftName))
@@ -153,7 +153,7 @@ Public Class FlightSimulatorWorld
         ' take-off and never also starts a landing on the same tick.
         If IsAircraftOnGround And Not oldStateSimOnGround And takeOffBegin Then
             oldStateSimOnGround = True
-            timers("TAKEOFF").Stop()
+            timers(Constants.TAKEOFF_TIMER).Stop()
             takeOffBegin = False
 
             RaiseEvent TakeOffInterrupted(Me, New TakeOffEventArgs(Latitude, Longitude, AircraftName))
@@ -164,7 +164,7 @@ Public Class FlightSimulatorWorld
         ' already elapsed or because no take-off was started.
         If IsAircraftOnGround And Not oldStateSimOnGround And Not takeOffBegin Then
             oldStateSimOnGround = True
-            timers("LANDING").Start()
+            timers(Constants.LANDING_TIMER).Start()
             landingBegin = True
 
             RaiseEvent LandingStart(Me, New LandingEventArgs(Latitude, Longitude))
@@ -172,7 +172,7 @@ Public Class FlightSimulatorWorld
 
         If Not IsAircraftOnGround And oldStateSimOnGround And landingBegin Then
             oldStateSimOnGround = False
-            timers("LANDING").Stop()
+            timers(Constants.LANDING_TIMER).Stop()
             landingBegin = False
 
             RaiseEvent LandingInterrupted(Me, New LandingEventArgs(Latitude, Longitude))
@@ -280,51 +280,51 @@ Public Class FlightSimulatorWorld
 
     Public Property TimerAircraftPosition As Double Implements IManager.TimerAircraftPosition
         Get
-            Return timers("POSITION").Interval
+            Return timers(Constants.POSITION_TIMER).Interval
         End Get
         Set(value As Double)
             ' Changing Interval on a running System.Timers.Timer restarts its count from the
             ' new value.
-            timers("POSITION").Interval = value
+            timers(Constants.POSITION_TIMER).Interval = value
         End Set
     End Property
 
     Public Property TimerTakeOff As Double Implements IManager.TimerTakeOff
         Get
-            Return timers("TAKEOFF").Interval
+            Return timers(Constants.TAKEOFF_TIMER).Interval
         End Get
         Set(value As Double)
             ' This length takes effect the next time a take-off window opens. It also restarts
             ' a window that is already running. A one-shot timer that has elapsed starts again
             ' when its Interval is set, so a closed window is started and stopped once first.
-            If Not timers("TAKEOFF").Enabled Then
-                timers("TAKEOFF").Start()
-                timers("TAKEOFF").Stop()
+            If Not timers(Constants.TAKEOFF_TIMER).Enabled Then
+                timers(Constants.TAKEOFF_TIMER).Start()
+                timers(Constants.TAKEOFF_TIMER).Stop()
             End If
-            timers("TAKEOFF").Interval = value
+            timers(Constants.TAKEOFF_TIMER).Interval = value
         End Set
     End Property
 
     Public Property TimerLanding As Double Implements IManager.TimerLanding
         Get
-            Return timers("LANDING").Interval
+            Return timers(Constants.LANDING_TIMER).Interval
         End Get
         Set(value As Double)
             ' As for TAKEOFF, a closed landing window is released before the new length is set.
-            If Not timers("LANDING").Enabled Then
-                timers("LANDING").Start()
-                timers("LANDING").Stop()
+            If Not timers(Constants.LANDING_TIMER).Enabled Then
+                timers(Constants.LANDING_TIMER).Start()
+                timers(Constants.LANDING_TIMER).Stop()
             End If
-            timers("LANDING").Interval = value
+            timers(Constants.LANDING_TIMER).Interval = value
         End Set
     End Property
 
     Public Property TimerReadData As Double Implements IManager.TimerReadData
         Get
-            Return timers("READ_DATA").Interval
+            Return timers(Constants.READ_DATA_TIMER).Interval
         End Get
         Set(value As Double)
-            timers("READ_DATA").Interval = value
+            timers(Constants.READ_DATA_TIMER).Interval = value
         End Set
     End Property
 
@@ -512,7 +512,7 @@ Public Class FlightSimulatorWorld
             Dim value As Double = Double.Parse(fsm.CurrentFlightData("FuelTotalQuantityWeight").Value)
             ' The raw weight is multiplied by about 0.4536. For example, 2000 becomes about
             ' 907.2.
-            value = value * 0.45359236001968384
+            value = value * Constants.POUNDS_TO_KG
             Return value.ToString()
         End Get
     End Property
@@ -520,7 +520,7 @@ Public Class FlightSimulatorWorld
     Public ReadOnly Property TotalWeight As Double Implements IManager.TotalWeight
         Get
             Dim value As Double = Double.Parse(fsm.CurrentFlightData("TotalWeight").Value)
-            value = value * 0.45359236001968384
+            value = value * Constants.POUNDS_TO_KG
             Return value.ToString()
         End Get
     End Property
@@ -553,61 +553,61 @@ Public Class FlightSimulatorWorld
         Get
             ' LightOnStates is a bit mask. Each light property tests one bit: 1, 2, 4 and so
             ' on up to 512.
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 1) = 1
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_NAVIGATION_MASK) = Constants.LIGHT_NAVIGATION_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightBeaconOn As Boolean Implements IManager.LightBeaconOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 2) = 2
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_BEACON_MASK) = Constants.LIGHT_BEACON_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightLandingOn As Boolean Implements IManager.LightLandingOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 4) = 4
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_LANDING_MASK) = Constants.LIGHT_LANDING_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightTaxiOn As Boolean Implements IManager.LightTaxiOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 8) = 8
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_TAXI_MASK) = Constants.LIGHT_TAXI_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightStrobeOn As Boolean Implements IManager.LightStrobeOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 16) = 16
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_STROBE_MASK) = Constants.LIGHT_STROBE_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightPanelOn As Boolean Implements IManager.LightPanelOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 32) = 32
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_PANEL_MASK) = Constants.LIGHT_PANEL_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightRecognitionOn As Boolean Implements IManager.LightRecognitionOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 64) = 64
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_RECOGNITION_MASK) = Constants.LIGHT_RECOGNITION_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightWingOn As Boolean Implements IManager.LightWingOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 128) = 128
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_WING_MASK) = Constants.LIGHT_WING_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightLogoOn As Boolean Implements IManager.LightLogoOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 256) = 256
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_LOGO_MASK) = Constants.LIGHT_LOGO_MASK
         End Get
     End Property
 
     Public ReadOnly Property LightCabinOn As Boolean Implements IManager.LightCabinOn
         Get
-            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And 512) = 512
+            Return (CInt(fsm.CurrentFlightData("LightOnStates").Value) And Constants.LIGHT_CABIN_MASK) = Constants.LIGHT_CABIN_MASK
         End Get
     End Property
 
