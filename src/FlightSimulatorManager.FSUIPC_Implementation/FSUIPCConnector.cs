@@ -225,11 +225,11 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             CurrentFlightData.Add("Latitude", new FlightRequestData { Value = (double)0 });                                //1
             CurrentFlightData.Add("Longitude", new FlightRequestData { Value = (double)0 });                                    //2
             CurrentFlightData.Add("Altitude", new FlightRequestData { Value = (double)0 });                                          //3
-            CurrentFlightData.Add("StallWarning", new FlightRequestData { Value = (Boolean)false });      //4
-            CurrentFlightData.Add("SurfaceType", new FlightRequestData { Value = (int)0 });                           //5
+            CurrentFlightData.Add("StallWarning", new FlightRequestData { Value = false });      //4
+            CurrentFlightData.Add("SurfaceType", new FlightRequestData { Value = 0 });                           //5
             CurrentFlightData.Add("GroundVelocity", new FlightRequestData { Value = (double)0 });                                 //6
             CurrentFlightData.Add("AltitudeAboveGround", new FlightRequestData { Value = (double)0 });                               //7
-            CurrentFlightData.Add("SimOnGround", new FlightRequestData { Value = (Boolean)false });            //8
+            CurrentFlightData.Add("SimOnGround", new FlightRequestData { Value = false });            //8
             CurrentFlightData.Add("VerticalSpeed", new FlightRequestData { Value = (double)0 });                                  //9
             CurrentFlightData.Add("FlapsPercent", new FlightRequestData { Value = (double)0 });                                       //10
             CurrentFlightData.Add("AirspeedTrue", new FlightRequestData { Value = (double)0 });                                   //11
@@ -246,29 +246,29 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             CurrentFlightData.Add("EngineFuelFlow2", new FlightRequestData { Value = (double)0 });                            //22
             CurrentFlightData.Add("EngineFuelFlow3", new FlightRequestData { Value = (double)0 });                            //23
             CurrentFlightData.Add("EngineFuelFlow4", new FlightRequestData { Value = (double)0 });                            //24
-            CurrentFlightData.Add("LightOnStates", new FlightRequestData { Value = (int)0 });                                        //25
+            CurrentFlightData.Add("LightOnStates", new FlightRequestData { Value = 0 });                                        //25
             CurrentFlightData.Add("KohlsmanSettingHg", new FlightRequestData { Value = (double)0 });                                  //26
             CurrentFlightData.Add("SimulationRate", new FlightRequestData { Value = (double)0 });                             //27
             CurrentFlightData.Add("Simulator", new FlightRequestData { Value = String.Empty });                                 //28
-            CurrentFlightData.Add("LocalTime", new FlightRequestData { Value = (int)0 });                                      //29
+            CurrentFlightData.Add("LocalTime", new FlightRequestData { Value = 0 });                                      //29
             CurrentFlightData.Add("GeneralEngineThrottleLeverPosition1", new FlightRequestData { Value = (double)0 });          //30
             CurrentFlightData.Add("GeneralEngineThrottleLeverPosition2", new FlightRequestData { Value = (double)0 });          //31
             CurrentFlightData.Add("GeneralEngineThrottleLeverPosition3", new FlightRequestData { Value = (double)0 });          //32
             CurrentFlightData.Add("GeneralEngineThrottleLeverPosition4", new FlightRequestData { Value = (double)0 });          //33
             CurrentFlightData.Add("GearExtendedPercent", new FlightRequestData { Value = (double)0 });                        //34
-            CurrentFlightData.Add("AutopilotMaster", new FlightRequestData { Value = (Boolean)false });        //35
-            CurrentFlightData.Add("OverspeedWarning", new FlightRequestData { Value = (Boolean)false });       //36
-            CurrentFlightData.Add("IsSlewActive", new FlightRequestData { Value = (Boolean)false });           //37
+            CurrentFlightData.Add("AutopilotMaster", new FlightRequestData { Value = false });        //35
+            CurrentFlightData.Add("OverspeedWarning", new FlightRequestData { Value = false });       //36
+            CurrentFlightData.Add("IsSlewActive", new FlightRequestData { Value = false });           //37
             CurrentFlightData.Add("Realism", new FlightRequestData { Value = (double)0 });                                       //38
-            CurrentFlightData.Add("UnlimitedFuel", new FlightRequestData { Value = (Boolean)false });          //39
+            CurrentFlightData.Add("UnlimitedFuel", new FlightRequestData { Value = false });          //39
             CurrentFlightData.Add("CanopyOpen", new FlightRequestData { Value = (double)0 });                            //40
-            CurrentFlightData.Add("RealismCrashDetection", new FlightRequestData { Value = (Boolean)false });  //41
-            CurrentFlightData.Add("RealismCrashWithOthers", new FlightRequestData { Value = (Boolean)false });  //42
-            CurrentFlightData.Add("BrakeParkingIndicator", new FlightRequestData { Value = (Boolean)false });  //43
-            CurrentFlightData.Add("IsGearRetractable", new FlightRequestData { Value = (Boolean)false });      //44
-            CurrentFlightData.Add("AmbientInCloud", new FlightRequestData { Value = (Boolean)false });          //45
-            CurrentFlightData.Add("EngineType", new FlightRequestData { Value = (int)0 });                                     //46
-            CurrentFlightData.Add("TimeOfDay", new FlightRequestData { Value = (int)0 });                                     //47
+            CurrentFlightData.Add("RealismCrashDetection", new FlightRequestData { Value = false });  //41
+            CurrentFlightData.Add("RealismCrashWithOthers", new FlightRequestData { Value = false });  //42
+            CurrentFlightData.Add("BrakeParkingIndicator", new FlightRequestData { Value = false });  //43
+            CurrentFlightData.Add("IsGearRetractable", new FlightRequestData { Value = false });      //44
+            CurrentFlightData.Add("AmbientInCloud", new FlightRequestData { Value = false });          //45
+            CurrentFlightData.Add("EngineType", new FlightRequestData { Value = 0 });                                     //46
+            CurrentFlightData.Add("TimeOfDay", new FlightRequestData { Value = 0 });                                     //47
 
         }
 
@@ -330,17 +330,17 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             // The raw altitude is in units of 1/2^32 of the factor 3.28084, which is the inverse
             // of GetAltitude. For example, 328.084 ft gives 100 × 2^32.
             tmpRes = (Int64)(Altitude / (3.28084 / (Math.Pow(2, 16) * Math.Pow(2, 16))));
-            altitudeOffset.Value = (Int64)(tmpRes);
+            altitudeOffset.Value = tmpRes;
 
             // The raw latitude uses 10001750 × 2^32 units for 90 degrees. For example, 45 degrees
             // gives 5000875 × 2^32.
             tmpRes = (Int64)(Latitude / (90d / (10001750 * Math.Pow(2, 16) * Math.Pow(2, 16))));
-            latitudeOffset.Value = (Int64)(tmpRes);
+            latitudeOffset.Value = tmpRes;
 
             // The raw longitude uses 2^64 units for 360 degrees. For example, 90 degrees gives
             // 2^62.
             tmpRes = (Int64)(Longitude / (360d / (Math.Pow(2, 32) * Math.Pow(2, 32))));
-            longitudeOffset.Value = (Int64)(tmpRes);
+            longitudeOffset.Value = tmpRes;
 
 
             Helper.SetHeading(headingOffset, Heading);
@@ -348,7 +348,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             // Airspeed is stored at 128 units per knot, the inverse of GetAirspeed. For example,
             // 250 gives 32000.
             tmpAirspeed = (Int32)Airspeed * 128;
-            airspeedTrueOffset.Value = (Int32)tmpAirspeed;
+            airspeedTrueOffset.Value = tmpAirspeed;
 
 
             FSUIPCConnection.Process(groupNameStandard);

@@ -201,8 +201,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                     {
                         // The state is set before the event, so InMovement in the arguments is
                         // already the new state.
-                        MovementChangedEventArgs e1 = new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement);
-                        MovementChanged(this, e1);
+                        MovementChanged(this, new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement));
                     }
                 }
             }
@@ -213,8 +212,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                     oldMovementState = true;
                     if (this.MovementChanged != null)
                     {
-                        MovementChangedEventArgs e2 = new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement);
-                        MovementChanged(this, e2);
+                        MovementChanged(this, new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement));
                     }
                 }
             }
@@ -300,7 +298,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             {
                 // The raw name is padded with NUL characters, which are trimmed before whitespace.
                 var result = this.fsm.CurrentFlightData["AircraftName"].Value.ToString();
-                result = result.Trim(Convert.ToChar("\0"));
+                result = result.Trim('\0');
                 result = result.Trim();
                 // Cuts from one character before "Paint", which drops the separator in front of
                 // it. For "Cessna 172 Paint1" the result is "Cessna 172". If "Paint" is at index

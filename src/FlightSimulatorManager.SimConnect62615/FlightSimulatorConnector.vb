@@ -238,9 +238,7 @@ Partial Friend Class FlightSimulatorConnector
     End Sub
 
     Private Sub fsx_simconnect_OnRecvSimobjectDataBytype(ByVal sender As SimConnect, ByVal data As SIMCONNECT_RECV_SIMOBJECT_DATA_BYTYPE)
-        Dim o As Object = DirectCast(data.dwData(0), Object)
-
-        Dim aFD As FlightData = DirectCast(o, FlightData)
+        Dim aFD As FlightData = DirectCast(data.dwData(0), FlightData)
         For Each [property] As FieldInfo In GetType(FlightData).GetFields()
             ' Copies every structure field into the dictionary entry whose Caption equals the
             ' field name.

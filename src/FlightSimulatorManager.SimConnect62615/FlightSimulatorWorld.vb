@@ -219,14 +219,12 @@ Public Class FlightSimulatorWorld
         If InMovement Then
             If GroundVelocity <= 1 Then
                 oldMovementState = False
-                Dim iea As New MovementChangedEventArgs(Latitude, Longitude, InMovement)
-                RaiseEvent MovementChanged(Me, iea)
+                RaiseEvent MovementChanged(Me, New MovementChangedEventArgs(Latitude, Longitude, InMovement))
             End If
         Else
             If GroundVelocity > 1 Then
                 oldMovementState = True
-                Dim iea As New MovementChangedEventArgs(Latitude, Longitude, InMovement)
-                RaiseEvent MovementChanged(Me, iea)
+                RaiseEvent MovementChanged(Me, New MovementChangedEventArgs(Latitude, Longitude, InMovement))
             End If
         End If
 

@@ -68,8 +68,7 @@ namespace ZalsaZa.PluginInterface {
 
                     // invoke method 
                     if (obj is Window) {
-                        var inst = (obj as Window);
-                        inst?.ShowDialog();
+                        ((Window)obj).ShowDialog();
                     }
                 }
             } catch (Exception) {

@@ -977,7 +977,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         {
             get 
             {
-                return (double)timers[Constants.POSITION_TIMER].Interval;
+                return timers[Constants.POSITION_TIMER].Interval;
             }
             set
             {
@@ -989,7 +989,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         {
             get
             {
-                return (double)timers[Constants.LANDING_TIMER].Interval;
+                return timers[Constants.LANDING_TIMER].Interval;
             }
             set
             {
@@ -1007,7 +1007,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         {
             get
             {
-                return (double)timers[Constants.READ_DATA_TIMER].Interval;
+                return timers[Constants.READ_DATA_TIMER].Interval;
             }
             set
             {
@@ -1019,7 +1019,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         {
             get
             {
-                return (double)timers[Constants.TAKEOFF_TIMER].Interval;
+                return timers[Constants.TAKEOFF_TIMER].Interval;
             }
             set
             {
@@ -1229,7 +1229,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
             {
                 if (this.Disconnected != null)
                 {
-                    Disconnected((object)this, new EventArgs());
+                    Disconnected(this, new EventArgs());
                 }
                 return;
             }
@@ -1248,7 +1248,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 this.takeOffBegin = true;
                 if (this.TakeOffStart != null)
                 {
-                    TakeOffStart((object)this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
+                    TakeOffStart(this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
                 }
             }
 
@@ -1260,7 +1260,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 this.takeOffBegin = false;
                 if (this.TakeOffInterrupted != null)
                 {
-                    this.TakeOffInterrupted((object)this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
+                    this.TakeOffInterrupted(this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
                 }
             }
             
@@ -1272,7 +1272,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 this.landingBegin = true;
                 if (this.LandingStart != null)
                 {
-                    this.LandingStart((object)this, new LandingEventArgs(this.Latitude, this.Longitude));
+                    this.LandingStart(this, new LandingEventArgs(this.Latitude, this.Longitude));
                 }
             }
 
@@ -1284,7 +1284,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 this.landingBegin = false;
                 if (this.LandingInterrupted != null)
                 {
-                    this.LandingInterrupted((object)this, new LandingEventArgs(this.Latitude, this.Longitude));
+                    this.LandingInterrupted(this, new LandingEventArgs(this.Latitude, this.Longitude));
                 }
             }
 
@@ -1298,7 +1298,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                     this.altitudeRached = true;
                     if (this.AdviceAltitudeReached != null)
                     {
-                        this.AdviceAltitudeReached((object)this, new AltitudeEventArgs(this.Latitude, this.Longitude));
+                        this.AdviceAltitudeReached(this, new AltitudeEventArgs(this.Latitude, this.Longitude));
                     }
                 }
             }
@@ -1320,7 +1320,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
             {
                 if (this.StallWarningChanged != null)
                 {
-                    this.StallWarningChanged((object)this, new StallWarningEventArgs(this.Latitude, this.Longitude, this.oldStallStatus, this.StallWarning));
+                    this.StallWarningChanged(this, new StallWarningEventArgs(this.Latitude, this.Longitude, this.oldStallStatus, this.StallWarning));
                 }
                 this.oldStallStatus = this.StallWarning;
             }
@@ -1333,8 +1333,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                     this.oldMovementState = false;
                     if (this.MovementChanged != null)
                     {
-                        MovementChangedEventArgs e1 = new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement);
-                        this.MovementChanged((object)this, e1);
+                        this.MovementChanged(this, new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement));
                     }
                 }
             }
@@ -1345,8 +1344,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                     this.oldMovementState = true;
                     if (this.MovementChanged != null)
                     {
-                        MovementChangedEventArgs e1 = new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement);
-                        this.MovementChanged((object)this, e1);
+                        this.MovementChanged(this, new MovementChangedEventArgs(this.Latitude, this.Longitude, this.InMovement));
                     }
                 }
             }
@@ -1358,7 +1356,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 {
                     if (this.AircraftChanged != null)
                     {
-                        this.AircraftChanged((object)this, new EventArgs());
+                        this.AircraftChanged(this, new EventArgs());
                     }
                 }
                 this.oldAircraftName = this.AircraftName;
@@ -1367,7 +1365,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
             //evento nuovi dati disponibili
             if (this.NewDataAvailable != null)
             {
-                this.NewDataAvailable((object)this, new DataAvailableEventArgs(this.Latitude, this.Longitude));
+                this.NewDataAvailable(this, new DataAvailableEventArgs(this.Latitude, this.Longitude));
             }
         }
 
@@ -1380,15 +1378,14 @@ namespace FlightSimulatorManager.XPlaneImplementation
             {
                 if (this.CountryChanged != null)
                 {
-                    CountryChangedEventArgs args1 = new CountryChangedEventArgs(this.Latitude, this.Longitude, this.oldCountryName, this.Country);
-                    this.CountryChanged((object)this, args1);
+                    this.CountryChanged(this, new CountryChangedEventArgs(this.Latitude, this.Longitude, this.oldCountryName, this.Country));
                 }
             }
             this.oldCountryName = this.Country;
 
             if (NewAircraftPositionAvailable != null)
             {
-                NewAircraftPositionAvailable((object)this, args);
+                NewAircraftPositionAvailable(this, args);
             }
         }
 
@@ -1399,8 +1396,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
             this.takeOffBegin = false;
             if (this.TakeOffFinish != null)
             {
-                TakeOffEventArgs evargs = new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName);
-                this.TakeOffFinish((object)this, evargs);
+                this.TakeOffFinish(this, new TakeOffEventArgs(this.Latitude, this.Longitude, this.AircraftName));
             }
         }
 
@@ -1411,8 +1407,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
             this.landingBegin = false;
             if (this.LandingFinish != null)
             {
-                LandingEventArgs evargs = new LandingEventArgs(this.Latitude, this.Longitude);
-                this.LandingFinish((object)this, evargs);
+                this.LandingFinish(this, new LandingEventArgs(this.Latitude, this.Longitude));
             }
         }
 

@@ -63,8 +63,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
 
             // The bridge window is looked up here and again on every Connect. While it is not
             // open, the handle stays zero.
-            var iReceiverResult = FindWindow(null, windowName);
-            this.iManagerReceiver = new IntPtr(iReceiverResult);
+            this.iManagerReceiver = new IntPtr(FindWindow(null, windowName));
         }
 
         protected override void WndProc(ref Message m)
@@ -85,11 +84,11 @@ namespace FlightSimulatorManager.XPlaneImplementation
                 bool ret = WmCpyDta_GetMessage_sTagData(0, 0, m.LParam.ToInt32(), strTag, strData, ref n);
 
                 // Only the data string is kept. The tag and the returned number are dropped.
-                if (ret == true)
+                if (ret)
+                {
                     this.FlightData = strData.ToString();
-
-                if (ret == true)
                     return;
+                }
             }
             base.WndProc(ref m);
         }

@@ -36,7 +36,7 @@ namespace JalsaNix.Helpers
                         {
                             Longitude = columns[5].FromInternationalStringToDouble(),
                             Latitude = columns[4].FromInternationalStringToDouble(),
-                            Altitude = columns[6].FromInternationalStringToDouble() * (double)0.3048
+                            Altitude = columns[6].FromInternationalStringToDouble() * 0.3048
                         });
                     });
                 

@@ -159,17 +159,14 @@ namespace JalsaNix.Models
 		/// </summary>
 		public void Add(DynamicMenuItem menu)
 		{
-			var parentMenu = menu.ParentMenu;
-			switch (parentMenu)
+			switch (menu.ParentMenu)
 			{
 				case "File":
-					int index = getIndex("Exit");
-					// With Exit at position 3, index is 3 and the new entry is inserted at 2.
-					items.Insert(index - 1, menu);
+					// With Exit at position 3, the new entry is inserted at 2.
+					items.Insert(getIndex("Exit") - 1, menu);
 					break;
 				case "Tools":
-					int index1 = getIndex("Settings");
-					items.Insert(index1 - 1, menu);
+					items.Insert(getIndex("Settings") - 1, menu);
 					break;
 				default:
 					items.Add(menu);

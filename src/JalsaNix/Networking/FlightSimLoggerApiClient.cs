@@ -164,7 +164,7 @@ namespace JalsaNix.Networking
             try
             {
                 FlightLogTraceResponse result = null;
-                HttpResponseMessage response = await client.PostAsJsonAsync($@"TraceFlightLogAdvanced", trace);
+                HttpResponseMessage response = await client.PostAsJsonAsync("TraceFlightLogAdvanced", trace);
                 if (response.IsSuccessStatusCode)
                 {
                     result = JsonConvert.DeserializeObject<FlightLogTraceResponse>(await response.Content.ReadAsStringAsync());

@@ -97,8 +97,7 @@ namespace JalsaNix.ViewModels
             {
                 // The second-to-last window is taken as the owner, on the assumption that the last
                 // one is the window that is currently active.
-                Window owner = Application.Current.Windows[Application.Current.Windows.Count - 2];
-                wnd.Owner = owner;
+                wnd.Owner = Application.Current.Windows[Application.Current.Windows.Count - 2];
             }
             catch (Exception ex)
             {
