@@ -189,7 +189,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
 
 
                 // There are 61 payload stations, each 0x30 bytes apart starting at 0x1400. For
-                // example, station 2 is at 0x1400 + 0x60 = 0x1460. getPayloadStatioWeight reads
+                // example, station 2 is at 0x1400 + 0x60 = 0x1460. getPayloadStationWeight reads
                 // only the first totalPayloadOffset.Value of them.
                 payloads = new List<Offset<double>>();
                 for (int i = 0; i < 61; i++)
@@ -412,14 +412,14 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             CurrentFlightData["AirspeedIndicated"].Value = Helper.GetAirspeed(airspeedIndicatedOffset);
             CurrentFlightData["Heading"].Value = Helper.GetHeading(headingOffset, magneticVariationOffset);
             CurrentFlightData["PlaneBankDegrees"].Value = Helper.GetBanking(planeBankOffset);
-            CurrentFlightData["RpmEngine1"].Value = Helper.GetEnginerpm(engine1RpmOffset, engine1ScalerOffset);
-            CurrentFlightData["RpmEngine2"].Value = Helper.GetEnginerpm(engine2RpmOffset, engine2ScalerOffset);
-            CurrentFlightData["RpmEngine3"].Value = Helper.GetEnginerpm(engine3RpmOffset, engine3ScalerOffset);
-            CurrentFlightData["RpmEngine4"].Value = Helper.GetEnginerpm(engine4RpmOffset, engine4ScalerOffset);
+            CurrentFlightData["RpmEngine1"].Value = Helper.GetEngineRpm(engine1RpmOffset, engine1ScalerOffset);
+            CurrentFlightData["RpmEngine2"].Value = Helper.GetEngineRpm(engine2RpmOffset, engine2ScalerOffset);
+            CurrentFlightData["RpmEngine3"].Value = Helper.GetEngineRpm(engine3RpmOffset, engine3ScalerOffset);
+            CurrentFlightData["RpmEngine4"].Value = Helper.GetEngineRpm(engine4RpmOffset, engine4ScalerOffset);
             CurrentFlightData["FuelTotalQuantityWeight"].Value = Helper.GetFuelQuantity(fuelTotalQuantityWeightOffset);
             // The total adds the empty-weight value, the fuel, and the summed payload stations,
             // all in kilograms.
-            CurrentFlightData["TotalWeight"].Value = Helper.GetTotalWeight(totalWeightOffset, fuelTotalQuantityWeightOffset, getPayloadStatioWeight());
+            CurrentFlightData["TotalWeight"].Value = Helper.GetTotalWeight(totalWeightOffset, fuelTotalQuantityWeightOffset, getPayloadStationWeight());
             CurrentFlightData["EngineFuelFlow1"].Value = Helper.GetEngineFuelFlow(engineFuelFlow1Offset);
             CurrentFlightData["EngineFuelFlow2"].Value = Helper.GetEngineFuelFlow(engineFuelFlow2Offset);
             CurrentFlightData["EngineFuelFlow3"].Value = Helper.GetEngineFuelFlow(engineFuelFlow3Offset);
@@ -453,7 +453,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         /// Sums the first totalPayloadOffset.Value stations and converts pounds to kilograms. When
         /// the count is zero, the sum is 0.
         /// </summary>
-        private double getPayloadStatioWeight()
+        private double getPayloadStationWeight()
         {
             double payloadWeight = 0;
             for (int i = 0; i < totalPayloadOffset.Value; i++)
@@ -539,7 +539,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             return planeBankOffset.Value * (360d / (Math.Pow(2, 16) * Math.Pow(2, 16)));
         }
 
-        public static double GetEnginerpm(Offset<short> engineRpmOffset, Offset<ushort> engineScalerOffset)
+        public static double GetEngineRpm(Offset<short> engineRpmOffset, Offset<ushort> engineScalerOffset)
         {
             // The raw rpm value is multiplied by its scaler and divided by 65536. For example,
             // 16384 with a scaler of 65536 gives 16384. The int product can exceed 2^31 only if

@@ -22,7 +22,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
         private bool oldStateSimOnGround = true;
         private bool takeOffBegin = false;
         private bool landingBegin = false;
-        private bool altitudeRached = false;
+        private bool altitudeReached = false;
         private double internalAltitudeTolerance = 15;
         private bool oldStallStatus = false;
         private bool oldMovementState = false;
@@ -154,7 +154,7 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
             }
 
             // event advice altitude start
-            if (!this.altitudeRached)
+            if (!this.altitudeReached)
             {
                 // Entry uses the fixed 15-unit band, exit the wider AdviceAltitudeTolerance band.
                 // With 400 and 100, the event fires between 385 and 415 and can fire again only
@@ -164,18 +164,18 @@ namespace FlightSimulatorManager.FSUIPC_Implementation
                 Double v_max = this.AdviceAltitude + internalAltitudeTolerance;
                 if ((this.Altitude > v_min) && (this.Altitude < v_max))
                 {
-                    this.altitudeRached = true;
+                    this.altitudeReached = true;
                     if (this.AdviceAltitudeReached != null) AdviceAltitudeReached(this, new AltitudeEventArgs(this.Latitude, this.Longitude));
                 }
             }
             // event advice altitude reset
-            if (altitudeRached)
+            if (altitudeReached)
             {
                 Double v_min = this.AdviceAltitude - this.AdviceAltitudeTolerance;
                 Double v_max = this.AdviceAltitude + this.AdviceAltitudeTolerance;
                 if ((this.Altitude <= v_min) || (this.Altitude >= v_max))
                 {
-                    this.altitudeRached = false;
+                    this.altitudeReached = false;
                 }
             }
 

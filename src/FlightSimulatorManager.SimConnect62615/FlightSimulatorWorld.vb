@@ -14,7 +14,7 @@ Public Class FlightSimulatorWorld
     Private oldStateSimOnGround As Boolean = True
     Private takeOffBegin As Boolean = False
     Private landingBegin As Boolean = False
-    Private altitudeRached As Boolean = False
+    Private altitudeReached As Boolean = False
     Private internalAltitudeTolerance As Double = 15
     Private oldCountryName As String
     Private oldStallStatus As Boolean = False
@@ -183,12 +183,12 @@ Public Class FlightSimulatorWorld
         ' the wider band of plus or minus AdviceAltitudeTolerance. With the defaults 400, 15
         ' and 100, it fires once inside 385 to 415 (bounds excluded). It fires again only
         ' after altitude reaches 300 or less, or 500 or more, and comes back.
-        If Not altitudeRached Then
+        If Not altitudeReached Then
             Dim altitudeMin As Double = AdviceAltitude - internalAltitudeTolerance
             Dim altitudeMax As Double = AdviceAltitude + internalAltitudeTolerance
 
             If Altitude > altitudeMin And Altitude < altitudeMax Then
-                altitudeRached = True
+                altitudeReached = True
 
                 RaiseEvent AdviceAltitudeReached(Me, New AltitudeEventArgs(Latitude, Longitude))
             End If
@@ -197,12 +197,12 @@ Public Class FlightSimulatorWorld
         ' If AdviceAltitudeTolerance is smaller than internalAltitudeTolerance, the outer band
         ' lies inside the inner one. A reading can then fire the event and clear the flag on
         ' the same tick.
-        If altitudeRached Then
+        If altitudeReached Then
             Dim UseraltitudeMin As Double = AdviceAltitude - AdviceAltitudeTolerance
             Dim UseraltitudeMax As Double = AdviceAltitude + AdviceAltitudeTolerance
 
             If Not (Altitude > UseraltitudeMin And Altitude < UseraltitudeMax) Then
-                altitudeRached = False
+                altitudeReached = False
             End If
         End If
 

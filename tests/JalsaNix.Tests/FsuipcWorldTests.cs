@@ -176,7 +176,7 @@ namespace JalsaNix.Tests
             Helper.SetHeading(heading, 270);
             Assert.Equal(-(1 << 30), heading.Value);
             Assert.Equal(-90, Helper.GetBanking(new Offset<int>("helper", 0x057C) { Value = (int)(-twoTo32 / 4) }), 6);
-            Assert.Equal(8192, Helper.GetEnginerpm(new Offset<short>("helper", 0x0898) { Value = 16384 }, new Offset<ushort>("helper", 0x08C8) { Value = 32768 }));
+            Assert.Equal(8192, Helper.GetEngineRpm(new Offset<short>("helper", 0x0898) { Value = 16384 }, new Offset<ushort>("helper", 0x08C8) { Value = 32768 }));
             Assert.Equal(453.6, Helper.GetFuelQuantity(new Offset<uint>("helper", 0x126C) { Value = 1000 }), 1);
             Assert.Equal(907.2 + 453.6 + 10, Helper.GetTotalWeight(new Offset<uint>("helper", 0x1330) { Value = 2000 * 256 }, new Offset<uint>("helper", 0x126C) { Value = 1000 }, 10), 1);
             Assert.Equal(100, Helper.GetEngineFuelFlow(new Offset<double>("helper", 0x0918) { Value = 600 }), 4);

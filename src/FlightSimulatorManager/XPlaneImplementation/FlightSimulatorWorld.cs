@@ -25,7 +25,7 @@ namespace FlightSimulatorManager.XPlaneImplementation
         /// tick.
         /// </summary>
         private bool oldStateSimOnGround = true;
-        private bool altitudeRached;
+        private bool altitudeReached;
         private string oldCountryName;
         private bool oldStallStatus = false;
         private string oldAircraftName;
@@ -1289,13 +1289,13 @@ namespace FlightSimulatorManager.XPlaneImplementation
             }
 
             //raggiunta quota
-            if (!this.altitudeRached)
+            if (!this.altitudeReached)
             {
                 double min = this.AdviceAltitude - this.internalAltitudeTolerance;
                 double max = this.AdviceAltitude + this.internalAltitudeTolerance;
                 if (this.Altitude > min && this.Altitude < max)
                 {
-                    this.altitudeRached = true;
+                    this.altitudeReached = true;
                     if (this.AdviceAltitudeReached != null)
                     {
                         this.AdviceAltitudeReached(this, new AltitudeEventArgs(this.Latitude, this.Longitude));
@@ -1304,13 +1304,13 @@ namespace FlightSimulatorManager.XPlaneImplementation
             }
 
             //verifiche abbondante di quota
-            if (this.altitudeRached)
+            if (this.altitudeReached)
             {
                 double min = this.AdviceAltitude - this.AdviceAltitudeTolerance;
                 double max = this.AdviceAltitude + this.AdviceAltitudeTolerance;
                 if (!(this.Altitude > min && this.Altitude < max))
                 {
-                    this.altitudeRached = false;
+                    this.altitudeReached = false;
                 }
             }
 

@@ -125,8 +125,8 @@ namespace JalsaNix.ViewModels
             {
                 // The /select switch opens Explorer with the file highlighted; the path is quoted
                 // so it can contain spaces.
-                string filePath = "/select, \"" + file_path + "\"";
-                Process.Start("explorer.exe", filePath);
+                string arguments = "/select, \"" + file_path + "\"";
+                Process.Start("explorer.exe", arguments);
             }
         }
 
