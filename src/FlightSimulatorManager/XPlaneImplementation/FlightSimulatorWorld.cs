@@ -35,13 +35,6 @@ namespace FlightSimulatorManager.XPlaneImplementation
         /// that must be left before the event can fire again.
         /// </summary>
         private double internalAltitudeTolerance = 15;
-        private struct Constants
-        {
-            public const string LANDING_TIMER = "LANDINGTIMER";
-            public const string TAKEOFF_TIMER = "TAKEOFFTIMER";
-            public const string READ_DATA_TIMER = "READDATATIMER";
-            public const string POSITION_TIMER = "POSITIONTIMER";
-        }
 
         /// <summary>
         /// reading data from socket
